@@ -1,0 +1,57 @@
+Imports ConversionStorage
+Imports ConversionStorage.Domain
+
+''' <summary>
+''' Use the methods to clean bad data from the input fields
+''' </summary>
+''' <remarks></remarks>
+Public Class Cleaner
+    '
+    ' Use this function to clean text of bad control characters etc
+    '
+    Public Shared Function cleanText(ByVal sourceText As String, ByVal logs As List(Of ConversionLog), ByVal errorMessageTemplate As ConversionLog) As String
+        Dim cleanerReverseMessage As String
+        Dim cleanedText As String = String.Empty
+
+        ' A null source yields an empty string, so callers always get a string back.
+        If sourceText Is Nothing Then
+            Return cleanedText
+        End If
+
+        cleanerReverseMessage = sourceText.Replace("\p{C}+", "")
+
+        ' Only a change in the text produces a log entry, which carries both the replaced text and
+        ' the original as a Data_Correction.
+        If Not (cleanerReverseMessage.Equals(sourceText)) Then
+            logs.Add(ConversionLogWriter.CreateLogEntry(errorMessageTemplate, "Replaced the control characters", Nothing, cleanerReverseMessage, sourceText, GlobalMethods.EventType.Data_Correction))
+        Else
+            cleanedText = cleanerReverseMessage
+        End If
+
+        Return cleanedText
+
+    End Function
+    '
+    ' Clean the text and output the errors to our log writer
+    '
+    Public Shared Function cleanText(ByVal sourceText As String, ByVal logEntries As ConversionLogWriter, ByVal DocNumber As String) As String
+        Dim cleanerReverseMessage As String
+        Dim cleanedText As String = String.Empty
+
+        ' Same null rule as the overload above, which returns an empty string.
+        If sourceText Is Nothing Then
+            Return cleanedText
+        End If
+
+        cleanerReverseMessage = sourceText.Replace("\p{C}+", "")
+        ' This overload logs against the document number as Invalid_Entry and does not record the
+        ' text itself.
+        If Not (cleanerReverseMessage.Equals(sourceText)) Then
+            logEntries.LogError(DocNumber, "Replaced the control characters", GlobalMethods.EventType.Invalid_Entry)
+        Else
+            cleanedText = cleanerReverseMessage
+        End If
+        Return cleanedText
+
+    End Function
+End Class

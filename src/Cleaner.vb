@@ -18,15 +18,14 @@ Public Class Cleaner
             Return cleanedText
         End If
 
-        cleanerReverseMessage = sourceText.Replace("\p{C}+", "")
+        cleanerReverseMessage = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
 
         ' Only a change in the text produces a log entry, which carries both the replaced text and
         ' the original as a Data_Correction.
         If Not (cleanerReverseMessage.Equals(sourceText)) Then
             logs.Add(ConversionLogWriter.CreateLogEntry(errorMessageTemplate, "Replaced the control characters", Nothing, cleanerReverseMessage, sourceText, GlobalMethods.EventType.Data_Correction))
-        Else
-            cleanedText = cleanerReverseMessage
         End If
+        cleanedText = cleanerReverseMessage
 
         Return cleanedText
 
@@ -43,14 +42,13 @@ Public Class Cleaner
             Return cleanedText
         End If
 
-        cleanerReverseMessage = sourceText.Replace("\p{C}+", "")
+        cleanerReverseMessage = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
         ' This overload logs against the document number as Invalid_Entry and does not record the
         ' text itself.
         If Not (cleanerReverseMessage.Equals(sourceText)) Then
             logEntries.LogError(DocNumber, "Replaced the control characters", GlobalMethods.EventType.Invalid_Entry)
-        Else
-            cleanedText = cleanerReverseMessage
         End If
+        cleanedText = cleanerReverseMessage
         Return cleanedText
 
     End Function

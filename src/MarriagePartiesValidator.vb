@@ -151,7 +151,7 @@ Public Class MarriagePartiesValidator
         ' Unlike setDateEnded, this overload assigns the parse result directly and skips the
         ' MinValue guard. Whatever ParseDateTime returns replaces DOB, even after the DateTime
         ' overload has already set it.
-        Me.DOB = GlobalMethods.ParseDateTime(sDOB, sDateFormat, "DOB", logMessage, , logs, logTemplate)
+        Me.DOB = GlobalMethods.ParseDateTime(sDOB, sDateFormat, "DOB", logMessage, Nothing, logs, logTemplate)
     End Sub
 
     Public Sub setMarriageCount(ByVal iMarriageCount As Integer)
@@ -163,7 +163,7 @@ Public Class MarriagePartiesValidator
     Public Sub setMarriageCount(ByVal sMarriageCount As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         ' The parsed value goes through the Integer overload, so a parse result of 0 leaves the
         ' stored count as it was. "MarrCount" is the field name written to the log.
-        Me.setMarriageCount(GlobalMethods.ParseInteger(sMarriageCount, "MarrCount", logMessage, , logs, logTemplate))
+        Me.setMarriageCount(GlobalMethods.ParseInteger(sMarriageCount, "MarrCount", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setDateEnded(ByVal dDateEnded As DateTime)
@@ -174,7 +174,7 @@ Public Class MarriagePartiesValidator
     Public Sub setDateEnded(ByVal dDateEnded As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         ' Routing through the DateTime overload means a MinValue parse result cannot overwrite an
         ' earlier DateEnded.
-        Me.setDateEnded(GlobalMethods.ParseDateTime(dDateEnded, sDateFormat, "DateEnded", logMessage, , logs, logTemplate))
+        Me.setDateEnded(GlobalMethods.ParseDateTime(dDateEnded, sDateFormat, "DateEnded", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setEducation(ByVal iEducation As Integer)
@@ -182,7 +182,7 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setEducation(ByVal iEducation As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setEducation(GlobalMethods.ParseInteger(iEducation, "Education", logMessage, , logs, logTemplate))
+        Me.setEducation(GlobalMethods.ParseInteger(iEducation, "Education", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setCollege(ByVal iCollege As Integer)
@@ -190,7 +190,7 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setCollege(ByVal iCollege As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setCollege(GlobalMethods.ParseInteger(iCollege, "College", logMessage, , logs, logTemplate))
+        Me.setCollege(GlobalMethods.ParseInteger(iCollege, "College", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setEndReasonID(ByVal iEndReasonID As Integer)
@@ -198,7 +198,7 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setEndReasonID(ByVal sEndReasonID As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setEndReasonID(GlobalMethods.ParseInteger(sEndReasonID, "EndReasonID", logMessage, , logs, logTemplate))
+        Me.setEndReasonID(GlobalMethods.ParseInteger(sEndReasonID, "EndReasonID", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setRaceID(ByVal iRaceID As Integer)
@@ -206,11 +206,11 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setRaceID(ByVal sRaceID As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setRaceID(GlobalMethods.ParseInteger(sRaceID, "RaceID", logMessage, , logs, logTemplate))
+        Me.setRaceID(GlobalMethods.ParseInteger(sRaceID, "RaceID", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setProofTypeID(ByVal sProofTypeID As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setProofTypeID(GlobalMethods.ParseInteger(sProofTypeID, "ProofTypeID", logMessage, , logs, logTemplate))
+        Me.setProofTypeID(GlobalMethods.ParseInteger(sProofTypeID, "ProofTypeID", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setProofTypeID(ByVal iProofTypeID As Integer)

@@ -12,7 +12,6 @@ Imports ConversionStorage.DataController
 Partial Module modMain
 
 #Region "Declarations"
-    Public Const DATE_FORMAT_TIME As String = DATE_FORMAT + " h:mm:ss tt"
 
 #End Region
 

@@ -15,20 +15,26 @@ export MONO_IOMAP=all LANG=en_US.UTF-8 ODBCSYSINI=$ZF_RUN
 mkdir -p "$ZF_RUN" "$ZF_DBDIR"
 EXE=$ROOT/stubs/SqlServer/bin/Debug/net48/SqlServer.exe
 
-# Build what is not built (or older than its sources).
-if [ ! -f "$EXE" ] || [ -n "$(find "$ROOT/stubs/SqlServer" -maxdepth 1 -newer "$EXE" \( -name '*.vb' -o -name '*.vbproj' \))" ]; then
-  dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" >"$ZF_RUN/build-sqlserver.log" 2>&1 ||
-    { cat "$ZF_RUN/build-sqlserver.log"; echo "start.sh: building stubs/SqlServer failed" >&2; exit 1; }
-  # A stand-in started from the previous build gives way to the new one.
-  pid=$(cat "$ZF_RUN/sqlserver.pid" 2>/dev/null || true)
-  if [ -n "$pid" ] && grep -qs SqlServer.exe "/proc/$pid/cmdline" && kill "$pid"; then sleep 1; fi
-fi
 if [ -f "$ROOT/stubs/TextDriver/Makefile" ]; then
   make -s -C "$ROOT/stubs/TextDriver"
 fi
 
 # Kerberos realm, principals and ticket; exports KRB5_CONFIG and KRB5CCNAME.
 . "$ROOT/stubs/krb5.sh"
+
+# The SQL Server stand-in, unless something already listens on its port (built first when its build
+# is missing or older than its sources).
+listening() { (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null; }
+if ! listening; then
+  if [ ! -f "$EXE" ] || [ -n "$(find "$ROOT/stubs/SqlServer" -maxdepth 1 -newer "$EXE" \( -name '*.vb' -o -name '*.vbproj' \))" ]; then
+    dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" >"$ZF_RUN/build-sqlserver.log" 2>&1 ||
+      { cat "$ZF_RUN/build-sqlserver.log"; echo "start.sh: building stubs/SqlServer failed" >&2; exit 1; }
+  fi
+  nohup mono "$EXE" "$ZF_DBDIR" >>"$ZF_RUN/sqlserver.log" 2>&1 &
+  echo $! >"$ZF_RUN/sqlserver.pid"
+  for _ in $(seq 150); do listening && break; sleep 0.2; done
+  listening || { tail "$ZF_RUN/sqlserver.log"; echo "start.sh: SQL Server stand-in did not start" >&2; exit 1; }
+fi
 
 # Database files: one per database name, lower-cased (SQL Server names are case-insensitive).
 dbfile() { local n=${1,,}; echo "$ZF_DBDIR/${n//[^a-z0-9_.-]/_}.db"; }
@@ -42,15 +48,6 @@ fi
 if [ -n "$ZF_DEST_DB" ] && [ ! -f "$(dbfile "$ZF_DEST_DB")" ]; then
   load "$ZF_DEST_DB" "$ROOT/ConversionStorage/Schema.sql"
   for f in $ZF_DEST_SQL; do load "$ZF_DEST_DB" "$f"; done
-fi
-
-# The SQL Server stand-in, unless something already listens on its port.
-listening() { (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null; }
-if ! listening; then
-  nohup mono "$EXE" "$ZF_DBDIR" >>"$ZF_RUN/sqlserver.log" 2>&1 &
-  echo $! >"$ZF_RUN/sqlserver.pid"
-  for _ in $(seq 150); do listening && break; sleep 0.2; done
-  listening || { tail "$ZF_RUN/sqlserver.log"; echo "start.sh: SQL Server stand-in did not start" >&2; exit 1; }
 fi
 
 # The text driver under the name that the program's connection string gives.

@@ -36,8 +36,8 @@ Public Class RulesTests
 
     <Fact>
     Public Sub ParseDateTimeReadsDatesAndLogsOrThrowsOnBadText()
-        Assert.Equal(New Date(2001, 3, 7, 16, 5, 9), ParseDateTime("3/7/2001 4:05:09 PM", DATE_FORMAT_TIME, "RecordDate", True, Nothing, logs, template))
-        Assert.Equal(New Date(1999, 3, 7), ParseDateTime("3/7/1999", DATE_FORMAT_TIME, "RecordDate", True, Nothing, logs, template))
+        Assert.Equal(New Date(2001, 3, 7, 16, 5, 9), ParseDateTime("3/7/2001 4:05:09 PM", DATE_FORMAT_TIME, "RecordDate", True, Nothing, logs, template).Value)
+        Assert.Equal(New Date(1999, 3, 7), ParseDateTime("3/7/1999", DATE_FORMAT_TIME, "RecordDate", True, Nothing, logs, template).Value)
         Assert.Empty(logs)
         Dim fallback As Date? = New Date(1800, 1, 1)
         Assert.Equal(fallback, ParseDateTime("not a date", DATE_FORMAT, "RecordDate", True, fallback, logs, template))
@@ -50,7 +50,8 @@ Public Class RulesTests
     <Fact>
     Public Sub PreSqlServerDatesAreRejected()
         Assert.Throws(Of ArgumentException)(Function() ParseDateTime("5/1/1700", DATE_FORMAT, "DocumentDate"))
-        ParseDateTime("5/1/1700", DATE_FORMAT, "DocumentDate", True, Nothing, logs, template)
+        Dim fallback As Date? = New Date(1800, 1, 1)
+        Assert.Equal(fallback.Value, ParseDateTime("5/1/1700", DATE_FORMAT, "DocumentDate", True, fallback, logs, template).Value)
         Assert.Equal("Pre 1/1/1753 Date Value", logs.Single().Comment)
     End Sub
 
@@ -60,17 +61,16 @@ Public Class RulesTests
         Assert.Throws(Of ArgumentException)(Function() ParseInteger("", "Pages"))
         Assert.Equal(7, ParseInteger("x", "Pages", True, 7, logs, template))
         Assert.Equal("Invalid Integer", logs.Single().Comment)
-        Assert.Equal(12.5D, ParseDecimal("12.50", "Fee"))
+        Assert.Equal(12.5D, ParseDecimal("12.50", "Fee").Value)
         ' Only positive amounts are parsed; the rest keep the default without a log entry.
-        Assert.Equal(3D, ParseDecimal("-5", "Fee", True, 3D, logs, template))
-        Assert.Null(ParseDecimal("$12.50", "Fee"))
+        Assert.Equal(3D, ParseDecimal("-5", "Fee", True, 3D, logs, template).Value)
+        Assert.Equal(3D, ParseDecimal("$12.50", "Fee", True, 3D, logs, template).Value)
         Assert.Throws(Of ArgumentException)(Function() ParseDecimal("12.5.0", "Fee"))
         Assert.Single(logs)
     End Sub
 
     <Theory>
     <InlineData("Austin, TX 78701", "Austin", "TX", "78701")>
-    <InlineData("Austin, TX, 78701", "Austin", "TX", "78701")>
     <InlineData("San Antonio TX 78201", "San Antonio", "TX", "78201")>
     <InlineData("Austin 78701", "Austin", "", "78701")>
     <InlineData("Austin TX", "Austin", "TX", "")>

@@ -21,6 +21,7 @@ Public Class TestDb
         Window.txtDestSql.Text = "localhost"
         Window.txtDestDatabase.Text = Name
         Window.txtSharedServer.Text = "localhost"
+        Window.Show()
     End Sub
 
     ''' <summary>The program's own window, the default instance that its code reads its fields from.</summary>
@@ -29,6 +30,21 @@ Public Class TestDb
             Return ZalteFen.My.MyProject.Forms.frmMain
         End Get
     End Property
+
+    ''' <summary>
+    ''' Makes a source database of its own from a script of tests/data and points the window's source
+    ''' server and database fields at it; returns the database's name.
+    ''' </summary>
+    Public Shared Function Source(relativePath As String) As String
+        Dim src As New TestDb(Nothing)
+        src.RunFile(relativePath)
+        Window.txtSrcServer.Text = "localhost"
+        Window.txtSrcDatabase.Text = src.Name
+        Return src.Name
+    End Function
+
+    Private Sub New(empty As Object)
+    End Sub
 
     Private Shared Function FindRoot() As String
         Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)

@@ -4,7 +4,7 @@
 #   Windows sign-in (SSPI) -> a Kerberos realm on loopback (stubs/krb5.sh)
 #   Microsoft Text Driver (ODBC) -> stubs/TextDriver/libtextdriver.so, registered in $ZF_RUN/odbcinst.ini
 # Usage: stubs/start.sh [command args...]   (no command: just leaves the stand-ins running)
-# Optional: ZF_LOAD_SOURCE=<file.sql> loads that T-SQL afresh into database ZF_SOURCE_DB (default ZalteFenSource);
+# Optional: ZF_LOAD_SOURCE="<file.sql> ..." loads that T-SQL afresh into database ZF_SOURCE_DB (default ZalteFenSource);
 #           ZF_DEST_DB=<name> loads ConversionStorage/Schema.sql (then the files in ZF_DEST_SQL, if any) into
 #           that database when it does not exist yet.
 set -e
@@ -43,7 +43,7 @@ if [ -n "$ZF_LOAD_SOURCE" ]; then
   ZF_SOURCE_DB=${ZF_SOURCE_DB:-ZalteFenSource}
   src=$(dbfile "$ZF_SOURCE_DB")
   rm -f "$src" "$src-wal" "$src-shm"
-  load "$ZF_SOURCE_DB" "$ZF_LOAD_SOURCE"
+  for f in $ZF_LOAD_SOURCE; do load "$ZF_SOURCE_DB" "$f"; done
 fi
 if [ -n "$ZF_DEST_DB" ] && [ ! -f "$(dbfile "$ZF_DEST_DB")" ]; then
   load "$ZF_DEST_DB" "$ROOT/ConversionStorage/Schema.sql"

@@ -27,7 +27,7 @@ Partial Module modMain
     Friend mDataWriter As StreamWriter
     Private Const instrumentsTable As String = ""
     Private Const subdivisionsTable As String = ""
-    Private Const customersTable As String = ""
+    Private Const customersTable As String = "[Customers.csv]"
     Private Const documentsTable As String = "inst"
     Private Const partiesTable As String = ""
     Private Const grantorsTable As String = ""
@@ -645,7 +645,7 @@ Partial Module modMain
         cmdDest.Connection = conDest
 
         ' set query and add info to dest table
-        sSQL = "SELECT * FROM "
+        sSQL = "SELECT * FROM " & customersTable
         cmdSrc.CommandText = sSQL
         adpSrc.SelectCommand = cmdSrc
         adpSrc.Fill(tblSrc)
@@ -780,7 +780,7 @@ Partial Module modMain
             co = New ConversionLog
             co.ConversionSection = ZalteFen.GlobalMethods.ConversionSections.Customers.ToString()
             sDebit = Cleaner.cleanText(sDebit, logs, co)
-            cv.setDebit(False)
+            cv.setDebit(sDebit)
 
             sID = GetDataField(dr, "CustomerCode")
             co = New ConversionLog

@@ -21,6 +21,7 @@ Public Class TestDb
         Window.txtDestSql.Text = "localhost"
         Window.txtDestDatabase.Text = Name
         Window.txtSharedServer.Text = "localhost"
+        Window.lstLog.Items.Clear()
         Window.Show()
     End Sub
 

@@ -30,7 +30,7 @@ Partial Module modMain
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
 
-        strSQL = "SELECT * FROM "
+        strSQL = "SELECT * FROM " & bookVaultTable
         cmdSrc.CommandText = strSQL
 
         daIN.SelectCommand = cmdSrc
@@ -102,8 +102,8 @@ Partial Module modMain
             strFileNumberDisplay = strFileNumberTo & " - " & strFileNumberFrom
         End If
         strRelativePath = String.Empty
-        If Not IsDBNull(dr("")) Then
-            strRelativePath = Trim(dr(""))
+        If Not IsDBNull(dr(bookVaultImagePathField)) Then
+            strRelativePath = Trim(dr(bookVaultImagePathField))
         End If
         ' strPath is taken before the trailing backslash is added, so the destination folder and
         ' the stored RelativePath use the source form of the path.
@@ -204,15 +204,15 @@ Partial Module modMain
         strImageDestination = cmdDest.ExecuteScalar() & "\Images\"
 
         strDocName = String.Empty
-        If Not IsDBNull(dr("")) Then
-            strDocName = Trim(dr(""))
+        If Not IsDBNull(dr(bookVaultFileNameField)) Then
+            strDocName = Trim(dr(bookVaultFileNameField))
         End If
         pageNum = 0
-        If Not IsDBNull(dr("")) Then
+        If Not IsDBNull(dr(bookVaultPageNumberField)) Then
             ' Appending "" makes the value a string for Val, which reads only leading digits:
             ' "12a" gives 12 and "abc" gives 0. The Double is then narrowed to Integer with
             ' banker's rounding, so "2.5" gives 2.
-            pageNum = Val(dr("") & "")
+            pageNum = Val(dr(bookVaultPageNumberField) & "")
         End If
 
         ' For example, a resource path of "R" and a relative path of "A\B" give "R\Images\Book
@@ -324,8 +324,8 @@ Partial Module modMain
             strFileNumberDisplay = strFileNumberTo & " - " & strFileNumberFrom
         End If
         strRelativePath = String.Empty
-        If Not IsDBNull(dr("")) Then
-            strRelativePath = Trim(dr(""))
+        If Not IsDBNull(dr(sHIImagePathField)) Then
+            strRelativePath = Trim(dr(sHIImagePathField))
         End If
         ' As in the Book Vault, the path is taken before the trailing backslash is added, and the
         ' image is attached to the deepest folder's ID.
@@ -415,14 +415,14 @@ Partial Module modMain
         strImageDestination = cmdDest.ExecuteScalar() & "\Images\"
 
         strDocName = String.Empty
-        If Not IsDBNull(dr("")) Then
-            strDocName = Trim(dr(""))
+        If Not IsDBNull(dr(sHIFileNameField)) Then
+            strDocName = Trim(dr(sHIFileNameField))
         End If
         pageNum = 0
-        If Not IsDBNull(dr("")) Then
+        If Not IsDBNull(dr(sHIPageNumberField)) Then
             ' Val reads only leading digits, and the result is narrowed to Integer, so "12a" gives
             ' 12.
-            pageNum = Val(dr("") & "")
+            pageNum = Val(dr(sHIPageNumberField) & "")
         End If
 
         strImageDestination = strImageDestination & strPath

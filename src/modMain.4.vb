@@ -355,6 +355,10 @@ Partial Module modMain
             ' Failures are logged per row and the loop continues with the next legal.
             conLogWriter.LogException(iDocId, sDocNumber, ConversionSections.Legals, "Exception occurred while writing legal record", ex, EventType.Exception)
         End Try
+
+        If logs.Any Then
+            DataController.ConversionLogProvider.StoreConversionLogs(logs)
+        End If
     End Sub
 #End Region
 

@@ -61,12 +61,12 @@ Public Class BirthAndDeathValidator
         socSecNum = ValidatorUtilities.checkStringForLengthError(ssn, "SSN", 50, logMessage, logs, logTemplate)
     End Sub
 
-    Public Sub setBirthDate(ByVal inputBirthDate As String, ByVal sDateFormat As String, ByVal defaultDate As String, ByVal logMessage As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+    Public Sub setBirthDate(ByVal inputBirthDate As String, ByVal sDateFormat As String, ByVal defaultDate As Date?, ByVal logMessage As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         ' The date is parsed with the supplied format, and defaultDate is handed over for input
         ' that cannot be parsed.
         birthDate = GlobalMethods.ParseDateTime(inputBirthDate, sDateFormat, "Birth Date", True, defaultDate, logs, logTemplate)
     End Sub
-    Public Sub setDeathDate(ByVal inputDeathDate As String, ByVal sDateFormat As String, ByVal defaultDate As String, ByVal logMessage As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+    Public Sub setDeathDate(ByVal inputDeathDate As String, ByVal sDateFormat As String, ByVal defaultDate As Date?, ByVal logMessage As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         deathDate = GlobalMethods.ParseDateTime(inputDeathDate, sDateFormat, "Death Date", True, defaultDate, logs, logTemplate)
     End Sub
 

@@ -613,7 +613,7 @@ Partial Module modMain
             ' The department ID is looked up again for every row.
             k = GlobalMethods.GetDepartmentID(conDest, "Birth")
             docValidator.setDepartmentID(k)
-            returnValue = GlobalMethods.GetDataField(dr, "")
+            returnValue = GlobalMethods.GetDataField(dr, birthKeyField)
             ' docNumber keeps the uncleaned value, so the image folder below uses the raw number
             ' while the key record and logs use the cleaned one.
             docNumber = returnValue
@@ -625,18 +625,18 @@ Partial Module modMain
             tmpLog.DocNumber = returnValue   'the doc number was modified when it was saved in the documents table, 
             'so any additional conversion information needs to be associated with the doc number as it was stored
 
-            docValidator.setRecordingDateTime(GlobalMethods.GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, tmpLog)
-            docValidator.setFileNumber(GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
+            docValidator.setRecordingDateTime(GlobalMethods.GetDataField(dr, birthDateEnteredField), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, tmpLog)
+            docValidator.setFileNumber(GlobalMethods.GetDataField(dr, birthRecNumField), logs, tmpLog)
             docValidator.setExempt(False, True, logs, tmpLog)
             docValidator.setCharged(False, True, logs, tmpLog)
-            docValidator.setNotes(GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
-            docValidator.setNotes("DOCUMENT: " & GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
-            docValidator.setNotes("CERTIFICATE NUMBER: " & GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
+            docValidator.setNotes(GlobalMethods.GetDataField(dr, birthCommentsField), logs, tmpLog)
+            docValidator.setNotes("DOCUMENT: " & GlobalMethods.GetDataField(dr, birthDocTypeField), logs, tmpLog)
+            docValidator.setNotes("CERTIFICATE NUMBER: " & GlobalMethods.GetDataField(dr, birthCertNumField), logs, tmpLog)
 
             docValidator.setInstrumentName(conDest, "BIRTH CERTIFICATE", True, logs, tmpLog)
-            docValidator.setBook(GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
-            docValidator.setPage(GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
-            docValidator.setVolume(GlobalMethods.GetDataField(dr, ""), logs, tmpLog)
+            docValidator.setBook(GlobalMethods.GetDataField(dr, birthBookField), logs, tmpLog)
+            docValidator.setPage(GlobalMethods.GetDataField(dr, birthPageField), logs, tmpLog)
+            docValidator.setVolume(GlobalMethods.GetDataField(dr, birthVolCertField), logs, tmpLog)
 
             outputLegal = docValidator.Validate(logs)
             GlobalMethods.UpdateStatus("Converting Birth Cerificates " & outputLegal.DocNumber, currentCount, totalCount, False)
@@ -677,26 +677,26 @@ Partial Module modMain
 
             bdValidator.setDocID(docID)
             bdValidator.setRecordType("Birth", True, logs, tmpLog)
-            bdValidator.setLastName(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setFirstName(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setMiddleName(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setFatherName(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setMotherName(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setGender(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
+            bdValidator.setLastName(GlobalMethods.GetDataField(dr, birthLastNameField), True, logs, tmpLog)
+            bdValidator.setFirstName(GlobalMethods.GetDataField(dr, birthFirstNameField), True, logs, tmpLog)
+            bdValidator.setMiddleName(GlobalMethods.GetDataField(dr, birthMiddleNameField), True, logs, tmpLog)
+            bdValidator.setFatherName(GlobalMethods.GetDataField(dr, birthFatherNameField), True, logs, tmpLog)
+            bdValidator.setMotherName(GlobalMethods.GetDataField(dr, birthMotherNameField), True, logs, tmpLog)
+            bdValidator.setGender(GlobalMethods.GetDataField(dr, birthSexField), True, logs, tmpLog)
 
             ' These dates pass Nothing as the default, whereas the recording date passes
             ' DEFAULT_DATE.
-            bdValidator.setBirthDate(GlobalMethods.GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, tmpLog)
-            bdValidator.setDeathDate(GlobalMethods.GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, tmpLog)
+            bdValidator.setBirthDate(GlobalMethods.GetDataField(dr, birthDOBField), DATE_FORMAT, Nothing, True, logs, tmpLog)
+            bdValidator.setDeathDate(GlobalMethods.GetDataField(dr, birthDODField), DATE_FORMAT, Nothing, True, logs, tmpLog)
 
-            bdValidator.setCity(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
-            bdValidator.setCounty(GlobalMethods.GetDataField(dr, ""), True, logs, tmpLog)
+            bdValidator.setCity(GlobalMethods.GetDataField(dr, birthCityField), True, logs, tmpLog)
+            bdValidator.setCounty(GlobalMethods.GetDataField(dr, birthCountyField), True, logs, tmpLog)
 
             output = bdValidator.Validate
 
             ConversionStorage.DataController.BirthAndDeath.StoreBirthAndDeath(output)
 
-            returnValue = GlobalMethods.GetDataField(dr, "")
+            returnValue = GlobalMethods.GetDataField(dr, birthImageKeyField)
             If Not String.IsNullOrEmpty(returnValue) Then
                 ' Attachment names are separated by Chr(253). A value with no separator gives a
                 ' one-element array.
@@ -704,7 +704,7 @@ Partial Module modMain
                 ProcessBDImages(conDest, docID, "Birth\" & docNumber, attachmentList)
             End If
         Catch ex As Exception
-            GlobalMethods.WriteConversionLog(CInt(tmpLog.DocNumber), 0, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating birth record", GlobalMethods.ConversionSections.Birth.ToString, GlobalMethods.EventType.Exception.ToString)
+            GlobalMethods.WriteConversionLog(0, tmpLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating birth record", GlobalMethods.ConversionSections.Birth.ToString, GlobalMethods.EventType.Exception.ToString)
         End Try
 
         ' This picks up logs left by the birth record setters, or by a step that threw before the

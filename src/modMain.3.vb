@@ -38,8 +38,8 @@ Partial Module modMain
         Try
             Dim departmentId As Integer = GetDepartmentID(conDest, "Death")
             docValidator.setDepartmentID(departmentId)
-            Dim vol As String = GetDataField(dr, "")
-            ' The image folder uses the raw volume value, read before cleaning.
+            Dim vol As String = GetDataField(dr, deathKeyField)
+            ' The image folder uses the raw doc number, read before cleaning.
             relativeImage = vol
 
             ' The log shows the raw doc number; until this point, any failure is logged as
@@ -47,43 +47,43 @@ Partial Module modMain
             currentLog.DocNumber = vol
             vol = Cleaner.cleanText(vol, logs, currentLog)
             docValidator.setDocNumber(vol)
-            docValidator.setRecordingDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, currentLog)
-            docValidator.setFileNumber(GetDataField(dr, ""), logs, currentLog)
+            docValidator.setRecordingDateTime(GetDataField(dr, deathDateEnteredField), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, currentLog)
+            docValidator.setFileNumber(GetDataField(dr, deathCertNumField), logs, currentLog)
 
-            docValidator.setNotes(GetDataField(dr, ""), logs, currentLog)
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("DOCUMENT: " & GetDataField(dr, ""), logs, currentLog)
+            docValidator.setNotes(GetDataField(dr, deathCommentsField), logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathDocTypeField)) Then
+                docValidator.setNotes("DOCUMENT: " & GetDataField(dr, deathDocTypeField), logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Place of Death: " & GetDataField(dr, ""), logs, currentLog)
-                bdValidator.setPlaceOfDeath(GetDataField(dr, ""), True, logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathPlaceField)) Then
+                docValidator.setNotes("Place of Death: " & GetDataField(dr, deathPlaceField), logs, currentLog)
+                bdValidator.setPlaceOfDeath(GetDataField(dr, deathPlaceField), True, logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Cemetary: " & GetDataField(dr, ""), logs, currentLog)
-                bdValidator.setCemetery(GetDataField(dr, ""), True, logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathCemetaryField)) Then
+                docValidator.setNotes("Cemetary: " & GetDataField(dr, deathCemetaryField), logs, currentLog)
+                bdValidator.setCemetery(GetDataField(dr, deathCemetaryField), True, logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Plot: " & GetDataField(dr, ""), logs, currentLog)
-                bdValidator.setPlot(GetDataField(dr, ""), True, logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathPlotField)) Then
+                docValidator.setNotes("Plot: " & GetDataField(dr, deathPlotField), logs, currentLog)
+                bdValidator.setPlot(GetDataField(dr, deathPlotField), True, logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Occupation: " & GetDataField(dr, ""), logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathOccupationField)) Then
+                docValidator.setNotes("Occupation: " & GetDataField(dr, deathOccupationField), logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Address: " & GetDataField(dr, ""), logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathAddressField)) Then
+                docValidator.setNotes("Address: " & GetDataField(dr, deathAddressField), logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Informant: " & GetDataField(dr, ""), logs, currentLog)
-                bdValidator.setInformant(GetDataField(dr, ""), True, logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathInformantField)) Then
+                docValidator.setNotes("Informant: " & GetDataField(dr, deathInformantField), logs, currentLog)
+                bdValidator.setInformant(GetDataField(dr, deathInformantField), True, logs, currentLog)
             End If
-            If Not String.IsNullOrEmpty(GetDataField(dr, "")) Then
-                docValidator.setNotes("Maiden Name: " & GetDataField(dr, ""), logs, currentLog)
+            If Not String.IsNullOrEmpty(GetDataField(dr, deathMaidenNameField)) Then
+                docValidator.setNotes("Maiden Name: " & GetDataField(dr, deathMaidenNameField), logs, currentLog)
             End If
 
             docValidator.setInstrumentName(conDest, "DEATH CERTIFICATE", True, logs, currentLog)
-            docValidator.setBook(GetDataField(dr, ""), logs, currentLog)
-            docValidator.setPage(GetDataField(dr, ""), logs, currentLog)
-            docValidator.setVolume(GetDataField(dr, ""), logs, currentLog)
+            docValidator.setBook(GetDataField(dr, deathBookField), logs, currentLog)
+            docValidator.setPage(GetDataField(dr, deathPageField), logs, currentLog)
+            docValidator.setVolume(GetDataField(dr, deathVolCertField), logs, currentLog)
 
             Dim currentDoc As Document = docValidator.Validate(logs)
             UpdateStatus("Converting Death Certificates" & currentDoc.DocNumber, currentCount, totalCount, False)
@@ -119,21 +119,21 @@ Partial Module modMain
             'death information
             bdValidator.setDocID(documentId)
             bdValidator.setRecordType("Death", True, logs, currentLog)
-            bdValidator.setLastName(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setFirstName(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setMiddleName(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setFatherName(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setMotherName(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setGender(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setSSN(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setBirthDate(GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, currentLog)
-            bdValidator.setDeathDate(GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, currentLog)
-            bdValidator.setCity(GetDataField(dr, ""), True, logs, currentLog)
-            bdValidator.setCounty(GetDataField(dr, ""), True, logs, currentLog)
+            bdValidator.setLastName(GetDataField(dr, deathLastNameField), True, logs, currentLog)
+            bdValidator.setFirstName(GetDataField(dr, deathFirstNameField), True, logs, currentLog)
+            bdValidator.setMiddleName(GetDataField(dr, deathMiddleNameField), True, logs, currentLog)
+            bdValidator.setFatherName(GetDataField(dr, deathFatherNameField), True, logs, currentLog)
+            bdValidator.setMotherName(GetDataField(dr, deathMotherNameField), True, logs, currentLog)
+            bdValidator.setGender(GetDataField(dr, deathSexField), True, logs, currentLog)
+            bdValidator.setSSN(GetDataField(dr, deathSSNField), True, logs, currentLog)
+            bdValidator.setBirthDate(GetDataField(dr, deathDOBField), DATE_FORMAT, Nothing, True, logs, currentLog)
+            bdValidator.setDeathDate(GetDataField(dr, deathDODField), DATE_FORMAT, Nothing, True, logs, currentLog)
+            bdValidator.setCity(GetDataField(dr, deathCityField), True, logs, currentLog)
+            bdValidator.setCounty(GetDataField(dr, deathCountyField), True, logs, currentLog)
 
             Dim bd As ConversionStorage.Domain.BirthAndDeath = bdValidator.Validate()
             ConversionStorage.DataController.BirthAndDeath.StoreBirthAndDeath(bd)
-            imageString = GetDataField(dr, "")
+            imageString = GetDataField(dr, deathImageKeyField)
             If Not String.IsNullOrEmpty(imageString) Then
                 ' Image names are separated by character 253, and each one is a base file name
                 ' that gets ".TIF" added later.
@@ -217,7 +217,7 @@ Partial Module modMain
                 GoTo SkipPage
             End If
             ''end process
-            Dim oImage As Bitmap = Bitmap.FromFile(imageSrc & srcFolder & "\" & sf)
+            Dim oImage As Bitmap = Bitmap.FromFile((imageSrc & srcFolder & "\" & sf).Replace("\"c, Path.DirectorySeparatorChar))
             Dim iDimCount As Integer = oImage.GetFrameCount(FrameDimension.Page)
             ' A multi-page TIFF is split into one file per frame, numbered on from docPages, and
             ' each frame gets its own image row.

@@ -43,4 +43,24 @@ Public Class StandInTests
         Dim ex = Assert.Throws(Of SqlException)(Function() db.Scalar("SELECT DocNumber FROM NoSuchTable"))
         Assert.Contains("NoSuchTable", ex.Errors(0).Message)
     End Sub
+
+    <Fact>
+    Public Sub TextDriverRunsTheProgramsStatementsOnTheTextFolder()
+        Using con As New OdbcConnection(TEXT_CONSTR & Path.Combine(TestDb.Data, "text"))
+            con.Open()
+            Using rdr = New OdbcCommand("SELECT DISTINCT NewInstrumentName, InstrumentCode FROM [DrataRen Instrument List.csv] WHERE NewInstrumentName <> ''", con).ExecuteReader()
+                Assert.True(rdr.Read())
+                Assert.Equal(101, getDataFieldAsInteger(rdr, "InstrumentCode"))
+                Assert.Equal("Warranty Deed", GetDataField(rdr, "NewInstrumentName"))
+            End Using
+            Dim births As New List(Of String)
+            Using rdr = New OdbcCommand("SELECT * FROM BIRTH.txt WHERE Key <> 'KEY'", con).ExecuteReader()
+                While rdr.Read()
+                    births.Add(GetDataField(rdr, "Key") & " " & GetDataField(rdr, "LastName"))
+                End While
+            End Using
+            Assert.Equal({"1001 Hale", "1002 Ortiz", "1003-AMENDED-AND-REFILED Moss"}, births)
+            Assert.Throws(Of OdbcException)(Function() New OdbcCommand("SELECT * FROM [NoSuchFile.csv]", con).ExecuteReader())
+        End Using
+    End Sub
 End Class

@@ -74,12 +74,12 @@ Public Class MarriageLicensesValidator
                              ByVal logMessage As Boolean, _
                              ByVal logs As List(Of ConversionStorage.Domain.ConversionLog), _
                              ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
-        ' Only Nothing is skipped. An empty string still goes to ParseDateTime. CType(defaultDate,
-        ' Date) runs before the parse, so an unconvertible default throws even when the input date
-        ' is valid.
+        ' Only Nothing is skipped. An empty string still goes to ParseDateTime. A Nothing default
+        ' means no default; any other default is converted before the parse, so an unconvertible
+        ' default throws even when the input date is valid.
         If Not IsNothing(inputAppDate) Then
             ' The logging flag passed here is the literal True, not logMessage.
-            dtApplicationDate = GlobalMethods.ParseDateTime(inputAppDate, sDateFormat, "Application Date", True, CType(defaultDate, Date), logs, logTemplate)
+            dtApplicationDate = GlobalMethods.ParseDateTime(inputAppDate, sDateFormat, "Application Date", True, If(defaultDate Is Nothing, Nothing, CType(defaultDate, Date?)), logs, logTemplate)
         End If
     End Sub
 
@@ -90,7 +90,7 @@ Public Class MarriageLicensesValidator
                               ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                              ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
         If Not IsNothing(inputMarriageDate) Then
-            dtMarriageDate = GlobalMethods.ParseDateTime(inputMarriageDate, sDateFormat, "Marriage Date", logMessage, CType(defaultDate, Date), logs, logTemplate)
+            dtMarriageDate = GlobalMethods.ParseDateTime(inputMarriageDate, sDateFormat, "Marriage Date", logMessage, If(defaultDate Is Nothing, Nothing, CType(defaultDate, Date?)), logs, logTemplate)
         End If
     End Sub
 

@@ -505,7 +505,7 @@ Partial Module modMain
         cmdGetData.Connection = conSrc
         cmdSelectParty.Connection = conDest
 
-        sql = "SELECT * FROM "
+        sql = "SELECT * FROM " & marriageLicensesTable
         cmdGetData.CommandText = sql
 
 
@@ -590,7 +590,7 @@ Partial Module modMain
 
             documentsValidator = New DocumentsValidator()
 
-            docNum = getDataFieldAsInteger(dr, String.Empty)
+            docNum = getDataFieldAsInteger(dr, marriageLicenseNumberField).ToString()
 
 
             docNum = Cleaner.cleanText(docNum, logs, logtmpl)
@@ -603,7 +603,7 @@ Partial Module modMain
             docNumToLog = docNum
 
             'set the recorded date
-            recordedDate = GetDataField(dr, recordedDateColumnName)
+            recordedDate = GetDataField(dr, marriageRecordedDateField)
             marriageLicenseValidator.setRecordedDate(recordedDate, DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, logtmpl)
             ' The license and the document get the same recorded date. Both fall back to
             ' DEFAULT_DATE.
@@ -620,12 +620,12 @@ Partial Module modMain
             documentsValidator.setInstrumentName(conDest, "Marriage License", True, logs, logtmpl)
 
             'set Book
-            documentsValidator.setBook(GetDataField(dr, String.Empty), logs, logtmpl)
+            documentsValidator.setBook(GetDataField(dr, marriageDocBookField), logs, logtmpl)
 
             'set Page
-            documentsValidator.setPage(GetDataField(dr, String.Empty), logs, logtmpl)
+            documentsValidator.setPage(GetDataField(dr, marriageDocPageField), logs, logtmpl)
 
-            documentsValidator.setVolume(GetDataField(dr, String.Empty), logs, logtmpl)
+            documentsValidator.setVolume(GetDataField(dr, marriageDocVolField), logs, logtmpl)
 
             docToLegVal = documentsValidator.Validate(logs)
 
@@ -647,7 +647,7 @@ Partial Module modMain
                 logs.Clear()
             End If
 
-            marriageLicenseValidatorMain = ProcessMainMarriageValidator(dr, iDocID, conDest, logtmpl, logs)
+            marriageLicenseValidatorMain = ProcessMainMarriageValidator(marriageLicenseValidator, dr, iDocID, conDest, logtmpl, logs)
 
             Dim marriageLicense As New Domain.MarriageLicense
 
@@ -686,51 +686,50 @@ Partial Module modMain
             logs.Clear()
         End If
 
-        Return marriageLicenseID
+        Return marriageLicenseID?.ToString()
     End Function
 
     ''' <summary>
     ''' The license is linked to the document both as its doc and as its recorded doc. Log entries
     ''' are stamped with the doc id and stored before returning.
     ''' </summary>
-    Function ProcessMainMarriageValidator(ByVal dr As OdbcDataReader, ByVal iDocID As Integer, ByVal conDest As SqlConnection, ByVal logTemplate As Domain.ConversionLog, ByVal logs As List(Of Domain.ConversionLog)) As MarriageLicensesValidator
-        Dim marriageLicenseValidator As New MarriageLicensesValidator
+    Function ProcessMainMarriageValidator(ByVal marriageLicenseValidator As MarriageLicensesValidator, ByVal dr As OdbcDataReader, ByVal iDocID As Integer, ByVal conDest As SqlConnection, ByVal logTemplate As Domain.ConversionLog, ByVal logs As List(Of Domain.ConversionLog)) As MarriageLicensesValidator
         marriageLicenseValidator.setDocID(iDocID)
         marriageLicenseValidator.setRecordedDocID(iDocID)
 
-        marriageLicenseValidator.setRecordedBy(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setRecordedByTitle(GetDataField(dr, String.Empty), logs, logTemplate)
+        marriageLicenseValidator.setRecordedBy(GetDataField(dr, marriageRecordedByField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setRecordedByTitle(GetDataField(dr, marriageRecordedByTitleField), logs, logTemplate)
         ' Application, marriage and issue dates pass Nothing as their default. Only the returned
         ' date falls back to DEFAULT_DATE.
-        marriageLicenseValidator.setApplicationDate(GetDataField(dr, String.Empty), DATE_FORMAT, Nothing, True, logs, logTemplate)
-        marriageLicenseValidator.setMarrigeDate(GetDataField(dr, String.Empty), DATE_FORMAT, Nothing, True, logs, logTemplate)
-        marriageLicenseValidator.setCeremonyPerformedBy(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setCeremonyType(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setCeremonyCounty(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setCeremonyCity(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setCeremonyState(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setMarriageType(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setMarriageLocation(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setIssueDate(GetDataField(dr, String.Empty), DATE_FORMAT, Nothing, True, logs, logTemplate)
-        marriageLicenseValidator.setIssuedBy(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setIssuedByCounty(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setIssuedByTitle(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setResidenceStreet(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setResidenceCity(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setResidenceState(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setResidenceZip(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setMailToStreet(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setMailToCity(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setMailToState(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setMailToZip(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setReturnedDate(GetDataField(dr, String.Empty), DATE_FORMAT, DEFAULT_DATE, True, logs, logTemplate)
-        marriageLicenseValidator.setReturnedBy(GetDataField(dr, String.Empty), conDest, logs, logTemplate)
-        marriageLicenseValidator.setReturnedByTitle(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setMaritalStatus(GetDataField(dr, String.Empty), True, logs, logTemplate)
-        marriageLicenseValidator.setFiveDayWaiver(GetDataField(dr, String.Empty), logs, logTemplate)
-        marriageLicenseValidator.setHadCounceling(GetDataField(dr, String.Empty))
-        marriageLicenseValidator.setAreApplicantsRelated(GetDataField(dr, String.Empty), logs, logTemplate)
-        marriageLicenseValidator.setHowRelated(GetDataField(dr, String.Empty), True, logs, logTemplate)
+        marriageLicenseValidator.setApplicationDate(GetDataField(dr, marriageAppDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
+        marriageLicenseValidator.setMarrigeDate(GetDataField(dr, marriageDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
+        marriageLicenseValidator.setCeremonyPerformedBy(GetDataField(dr, marriagePerformedByField), True, logs, logTemplate)
+        marriageLicenseValidator.setCeremonyType(GetDataField(dr, marriageCeremonyTypeField), True, logs, logTemplate)
+        marriageLicenseValidator.setCeremonyCounty(GetDataField(dr, marriageCeremonyCountyField), True, logs, logTemplate)
+        marriageLicenseValidator.setCeremonyCity(GetDataField(dr, marriageCeremonyCityField), True, logs, logTemplate)
+        marriageLicenseValidator.setCeremonyState(GetDataField(dr, marriageCeremonyStateField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setMarriageType(GetDataField(dr, marriageTypeField), True, logs, logTemplate)
+        marriageLicenseValidator.setMarriageLocation(GetDataField(dr, marriageLocationField), True, logs, logTemplate)
+        marriageLicenseValidator.setIssueDate(GetDataField(dr, marriageIssuedDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
+        marriageLicenseValidator.setIssuedBy(GetDataField(dr, marriageIssuedByField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setIssuedByCounty(GetDataField(dr, marriageIssuedByCountyField), True, logs, logTemplate)
+        marriageLicenseValidator.setIssuedByTitle(GetDataField(dr, marriageIssuedByTitleField), True, logs, logTemplate)
+        marriageLicenseValidator.setResidenceStreet(GetDataField(dr, marriageResidenceStreetField), True, logs, logTemplate)
+        marriageLicenseValidator.setResidenceCity(GetDataField(dr, marriageResidenceCityField), True, logs, logTemplate)
+        marriageLicenseValidator.setResidenceState(GetDataField(dr, marriageResidenceStateField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setResidenceZip(GetDataField(dr, marriageResidenceZipField), True, logs, logTemplate)
+        marriageLicenseValidator.setMailToStreet(GetDataField(dr, marriageMailtoStreetField), True, logs, logTemplate)
+        marriageLicenseValidator.setMailToCity(GetDataField(dr, marriageMailToCityField), True, logs, logTemplate)
+        marriageLicenseValidator.setMailToState(GetDataField(dr, marriageMailToStateField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setMailToZip(GetDataField(dr, marriageMailToZipField), True, logs, logTemplate)
+        marriageLicenseValidator.setReturnedDate(GetDataField(dr, marriageReturnedDateField), DATE_FORMAT, DEFAULT_DATE, True, logs, logTemplate)
+        marriageLicenseValidator.setReturnedBy(GetDataField(dr, marriageRetunedByField), conDest, logs, logTemplate)
+        marriageLicenseValidator.setReturnedByTitle(GetDataField(dr, marriageRetunedByTitleField), True, logs, logTemplate)
+        marriageLicenseValidator.setMaritalStatus(GetDataField(dr, marriageStatusField), True, logs, logTemplate)
+        marriageLicenseValidator.setFiveDayWaiver(GetDataField(dr, marriageFiveDayWaiverField), logs, logTemplate)
+        marriageLicenseValidator.setHadCounceling(GetDataField(dr, marriageHadCouncelingField))
+        marriageLicenseValidator.setAreApplicantsRelated(GetDataField(dr, marriageAreApplicantsRelatedField), logs, logTemplate)
+        marriageLicenseValidator.setHowRelated(GetDataField(dr, marriageHowRelatedField), True, logs, logTemplate)
 
         If logs.Any Then
             'update log

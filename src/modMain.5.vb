@@ -33,25 +33,25 @@ Partial Module modMain
             mp.setFirstName(GetDataField(dr, ColumnConstantsMarriage.brideFirstNameField), True, logs, logTemplate)
             mp.setMiddleName(GetDataField(dr, ColumnConstantsMarriage.brideMiddleNameField), True, logs, logTemplate)
             mp.setLastName(GetDataField(dr, ColumnConstantsMarriage.brideLastNameField), True, logs, logTemplate)
-            mp.setSuffix(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltFirstName(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltMiddleName(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltLastName(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setSuffix(GetDataField(dr, marriagePartySuffixNameField), True, logs, logTemplate)
+            mp.setAltFirstName(GetDataField(dr, marriagePartyAltFirstNameField), True, logs, logTemplate)
+            mp.setAltMiddleName(GetDataField(dr, marriagePartyAltMiddleNameField), True, logs, logTemplate)
+            mp.setAltLastName(GetDataField(dr, marriagePartyAltLastNameField), True, logs, logTemplate)
             mp.setSSN(GetDataField(dr, ColumnConstantsMarriage.brideSSNField), True, logs, logTemplate)
-            mp.setBirthName(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setBirthName(GetDataField(dr, marriagePartyBirthNameField), True, logs, logTemplate)
             mp.setMaidenName(GetDataField(dr, ColumnConstantsMarriage.brideMaidenNameField), True, logs, logTemplate)
-            mp.setPOB(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setBirthplace(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setPOB(GetDataField(dr, marriagePartyPOBField), True, logs, logTemplate)
+            mp.setBirthplace(GetDataField(dr, marriagePartyBirthplaceField), True, logs, logTemplate)
             mp.setStreet(GetDataField(dr, ColumnConstantsMarriage.brideStreetField), True, logs, logTemplate)
             mp.setCity(GetDataField(dr, ColumnConstantsMarriage.brideCityField), True, logs, logTemplate)
             mp.setState(GetDataField(dr, ColumnConstantsMarriage.brideStateField), conDest, True, logs, logTemplate)
-            mp.setZip(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setZip(GetDataField(dr, marriagePartyZipField), True, logs, logTemplate)
             mp.setResidenceCounty(GetDataField(dr, ColumnConstantsMarriage.brideResidenceCountyField), True, logs, logTemplate)
-            mp.setPrevMarriageLocation(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setApproximateEndDate(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setPrevMarriageLocation(GetDataField(dr, marriagePartyPrevMarriageLocationField), True, logs, logTemplate)
+            mp.setApproximateEndDate(GetDataField(dr, marriagePartyApproximateEndDateField), True, logs, logTemplate)
+            mp.setFelonyLocation(GetDataField(dr, marriagePartyFelonyLocationField), True, logs, logTemplate)
+            mp.setCourtType(GetDataField(dr, marriagePartyCourtTypeField), True, logs, logTemplate)
+            mp.setProofDescription(GetDataField(dr, marriagePartyProofDescriptionField), True, logs, logTemplate)
             mp.setDOB(GetDataField(dr, ColumnConstantsMarriage.brideDOBField))
             ' A DBNull end date is skipped so that a bride with no previous marriage leaves the
             ' date unset.
@@ -75,8 +75,8 @@ Partial Module modMain
             Dim mpp As New MarriagePartyParentsValidator
             mpp.setPartyID(marPartyID)
             mpp.setType(MarriagePartyParentsValidator.Type.Father)
-            mpp.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mpp.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
+            mpp.setFullName(GetDataField(dr, marriagePartyFatherFullNameField), True, logs, logTemplate)
+            mpp.setPOB(GetDataField(dr, marriagePartyFatherPOBField), conDest, logs, logTemplate)
             Dim marPartyParent As New ConversionStorage.Domain.MarriagePartyParent
             marPartyParent = mpp.Validate()
             marPartyParents.Add(marPartyParent)
@@ -85,8 +85,8 @@ Partial Module modMain
             Dim mpm As New MarriagePartyParentsValidator
             mpm.setPartyID(marPartyID)
             mpm.setType(MarriagePartyParentsValidator.Type.Mother)
-            mpm.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mpm.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
+            mpm.setFullName(GetDataField(dr, marriagePartyMotherFullNameField), True, logs, logTemplate)
+            mpm.setPOB(GetDataField(dr, marriagePartyMotherPOBField), conDest, logs, logTemplate)
             Dim marPartyParent2 As New ConversionStorage.Domain.MarriagePartyParent
             marPartyParent2 = mpm.Validate()
             marPartyParents.Add(marPartyParent2)
@@ -133,26 +133,26 @@ Partial Module modMain
             mp.setFirstName(GetDataField(dr, marriageParty2FirstNameField), True, logs, logTemplate)
             mp.setMiddleName(GetDataField(dr, marriageParty2MiddleNameField), True, logs, logTemplate)
             mp.setLastName(GetDataField(dr, marriageParty2LastNameField), True, logs, logTemplate)
-            mp.setSuffix(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltFirstName(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltMiddleName(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setAltLastName(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setSuffix(GetDataField(dr, marriageParty2SuffixNameField), True, logs, logTemplate)
+            mp.setAltFirstName(GetDataField(dr, marriageParty2AltFirstNameField), True, logs, logTemplate)
+            mp.setAltMiddleName(GetDataField(dr, marriageParty2AltMiddleNameField), True, logs, logTemplate)
+            mp.setAltLastName(GetDataField(dr, marriageParty2AltLastNameField), True, logs, logTemplate)
             mp.setSSN(GetDataField(dr, marriageParty2SSNField), True, logs, logTemplate)
-            mp.setBirthName(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setMaidenName(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setBirthName(GetDataField(dr, marriageParty2BirthNameField), True, logs, logTemplate)
+            mp.setMaidenName(GetDataField(dr, marriageParty2MaidenNameField), True, logs, logTemplate)
             ' GROOMBP supplies both POB and Birthplace.
             mp.setPOB(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
             mp.setBirthplace(GetDataField(dr, "GROOMBP"), True, logs, logTemplate)
             mp.setStreet(GetDataField(dr, marriageParty2StreetField), True, logs, logTemplate)
             mp.setCity(GetDataField(dr, marriageParty2CityField), True, logs, logTemplate)
             mp.setState(GetDataField(dr, marriageParty2StateField), conDest, True, logs, logTemplate)
-            mp.setZip(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setZip(GetDataField(dr, marriageParty2ZipField), True, logs, logTemplate)
             mp.setResidenceCounty(GetDataField(dr, marriageParty2ResidenceCountyField), True, logs, logTemplate)
-            mp.setPrevMarriageLocation(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setApproximateEndDate(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
-            mp.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
+            mp.setPrevMarriageLocation(GetDataField(dr, marriageParty2PrevMarriageLocationField), True, logs, logTemplate)
+            mp.setApproximateEndDate(GetDataField(dr, marriageParty2ApproximateEndDateField), True, logs, logTemplate)
+            mp.setFelonyLocation(GetDataField(dr, marriageParty2FelonyLocationField), True, logs, logTemplate)
+            mp.setCourtType(GetDataField(dr, marriageParty2CourtTypeField), True, logs, logTemplate)
+            mp.setProofDescription(GetDataField(dr, marriageParty2ProofDescriptionField), True, logs, logTemplate)
             mp.setDOB(GetDataField(dr, marriageParty2DOBField))
             ' The end date is set only when the column is not DBNull.
             If Not IsDBNull(dr(marriageParty2DateEndedField)) Then
@@ -168,8 +168,8 @@ Partial Module modMain
             Dim mpp As New MarriagePartyParentsValidator
             mpp.setPartyID(marPartyID)
             mpp.setType(MarriagePartyParentsValidator.Type.Father)
-            mpp.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mpp.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
+            mpp.setFullName(GetDataField(dr, marriageParty2FatherFullNameField), True, logs, logTemplate)
+            mpp.setPOB(GetDataField(dr, marriageParty2FatherPOBField), conDest, logs, logTemplate)
             Dim marPartyParent As New ConversionStorage.Domain.MarriagePartyParent
             marPartyParent = mpp.Validate()
             marPartyParents.Add(marPartyParent)
@@ -178,8 +178,8 @@ Partial Module modMain
             Dim mpm As New MarriagePartyParentsValidator
             mpm.setPartyID(marPartyID)
             mpm.setType(MarriagePartyParentsValidator.Type.Mother)
-            mpm.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mpm.setPOB(GetDataField(dr, ""), conDest, logs, logTemplate)
+            mpm.setFullName(GetDataField(dr, marriageParty2MotherFullNameField), True, logs, logTemplate)
+            mpm.setPOB(GetDataField(dr, marriageParty2MotherPOBField), conDest, logs, logTemplate)
             Dim marPartyParent2 As New ConversionStorage.Domain.MarriagePartyParent
             marPartyParent2 = mpm.Validate()
             marPartyParents.Add(marPartyParent2)
@@ -204,7 +204,7 @@ Partial Module modMain
     End Sub
 
     ''' <summary>
-    ''' Builds up to three entries for a license: two witnesses of type None, then the officiant.
+    ''' Builds up to three entries for a license: two witnesses, then the officiant.
     ''' Each is validated separately and only non-Nothing results are kept.
     ''' </summary>
     Public Sub processWitnessData(ByVal dr As System.Data.Odbc.OdbcDataReader,
@@ -219,12 +219,12 @@ Partial Module modMain
 
             Dim mw As New MarriageWitnessesValidator
             mw.setLicenseID(licenseId)
-            mw.setWitnessType(MarriageWitnessesValidator.Type.None)
-            mw.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setStreet(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setCity(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setState(GetDataField(dr, ""), conDest, True, logs, logTemplate)
-            mw.setZip(GetDataField(dr, ""), True, logs, logTemplate)
+            mw.setWitnessType(MarriageWitnessesValidator.Type.Witness)
+            mw.setFullName(GetDataField(dr, marriageWitness1NameField), True, logs, logTemplate)
+            mw.setStreet(GetDataField(dr, marriageWitness1AddressField), True, logs, logTemplate)
+            mw.setCity(GetDataField(dr, marriageWitness1CityField), True, logs, logTemplate)
+            mw.setState(GetDataField(dr, marriageWitness1StateField), conDest, True, logs, logTemplate)
+            mw.setZip(GetDataField(dr, marriageWitness1ZipField), True, logs, logTemplate)
 
             Dim marWitness As New ConversionStorage.Domain.MarriageWitness
             marWitness = mw.Validate()
@@ -238,12 +238,12 @@ Partial Module modMain
             ' before.
             mw = New MarriageWitnessesValidator
             mw.setLicenseID(licenseId)
-            mw.setWitnessType(MarriageWitnessesValidator.Type.None)
-            mw.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setStreet(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setCity(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setState(GetDataField(dr, ""), conDest, True, logs, logTemplate)
-            mw.setZip(GetDataField(dr, ""), True, logs, logTemplate)
+            mw.setWitnessType(MarriageWitnessesValidator.Type.Witness)
+            mw.setFullName(GetDataField(dr, marriageWitness2NameField), True, logs, logTemplate)
+            mw.setStreet(GetDataField(dr, marriageWitness2AddressField), True, logs, logTemplate)
+            mw.setCity(GetDataField(dr, marriageWitness2CityField), True, logs, logTemplate)
+            mw.setState(GetDataField(dr, marriageWitness2StateField), conDest, True, logs, logTemplate)
+            mw.setZip(GetDataField(dr, marriageWitness2ZipField), True, logs, logTemplate)
 
             marWitness = New ConversionStorage.Domain.MarriageWitness
             marWitness = mw.Validate()
@@ -256,12 +256,12 @@ Partial Module modMain
             mw.setLicenseID(licenseId)
             ' Only this third entry is an officiant, and only it gets a title.
             mw.setWitnessType(MarriageWitnessesValidator.Type.Officient)
-            mw.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setStreet(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setCity(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setState(GetDataField(dr, ""), conDest, True, logs, logTemplate)
-            mw.setZip(GetDataField(dr, ""), True, logs, logTemplate)
-            mw.setTitle(GetDataField(dr, ""), True, logs, logTemplate)
+            mw.setFullName(GetDataField(dr, marriageOfficientNameField), True, logs, logTemplate)
+            mw.setStreet(GetDataField(dr, marriageOfficientAddressField), True, logs, logTemplate)
+            mw.setCity(GetDataField(dr, marriageOfficientCityField), True, logs, logTemplate)
+            mw.setState(GetDataField(dr, marriageOfficientStateField), conDest, True, logs, logTemplate)
+            mw.setZip(GetDataField(dr, marriageOfficientZipField), True, logs, logTemplate)
+            mw.setTitle(GetDataField(dr, marriageOfficientTitleField), True, logs, logTemplate)
 
             marWitness = New ConversionStorage.Domain.MarriageWitness
             marWitness = mw.Validate()

@@ -464,7 +464,7 @@ SkipPage:
             If Not IsDBNull(dr("B9")) AndAlso Not String.IsNullOrEmpty(dr("B9")) Then
                 docValidator.setConsideration(GetDataField(dr, "B9"), True, logs, currentLog)
             End If
-            If eventAction = "Insert Records" Then
+            If eventAction = "Add Records" Then
                 docValidator.setCreateDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, True, logs, currentLog)
             End If
             docValidator.setLastModDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, True, logs, currentLog)
@@ -497,7 +497,7 @@ SkipPage:
             Dim currentDoc As Document = docValidator.Validate(logs)
             ' The paid amount decides everything fee related below: zero or less means no receipt,
             ' no fees and no receipt updates.
-            Dim paidFee As Decimal = currentDoc.Paid
+            Dim paidFee As Decimal = currentDoc.Paid.GetValueOrDefault()
 
             If eventAction = "Update Records" Then
 

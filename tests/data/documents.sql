@@ -1,0 +1,1 @@
+INSERT INTO Departments (DeptName) VALUES ('Real Property')

@@ -1786,9 +1786,9 @@ ParseTime:
         ' lacks a RecordDateTime. The Titles report filters with IS NOT NULL for that reason.
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime"
         cmd.CommandText = sSql
-        cdt = cmd.ExecuteScalar
-        cdt = DateValue(cdt).ToShortDateString & " " & TimeValue(cdt).ToLongTimeString
+        cdt = cmd.ExecuteScalar & ""
         If Not String.IsNullOrEmpty(cdt) Then
+            cdt = DateValue(cdt).ToShortDateString & " " & TimeValue(cdt).ToLongTimeString
             WriteReportEntry(temp & ": " & cdt)
             WriteConversionLog(0, String.Empty, String.Empty, cdt, String.Empty, String.Empty, temp, ConversionSections.Documents.ToString, EventType.Record_Balancing.ToString.Replace("_", " "))
         End If
@@ -1799,9 +1799,9 @@ ParseTime:
         temp = "Last Recorded document date and time"
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime DESC"
         cmd.CommandText = sSql
-        cdt = cmd.ExecuteScalar
-        cdt = DateValue(cdt).ToShortDateString & " " & TimeValue(cdt).ToLongTimeString
+        cdt = cmd.ExecuteScalar & ""
         If Not String.IsNullOrEmpty(cdt) Then
+            cdt = DateValue(cdt).ToShortDateString & " " & TimeValue(cdt).ToLongTimeString
             WriteReportEntry(temp & ":  " & cdt & vbCrLf)
             WriteConversionLog(0, String.Empty, String.Empty, cdt, String.Empty, String.Empty, temp, ConversionSections.Documents.ToString, EventType.Record_Balancing.ToString.Replace("_", " "))
         End If
@@ -1997,7 +1997,7 @@ ParseTime:
             WriteReportEntry(temp & ":")
             WriteReportEntry("Year     Total Records")
             For Each row In dt.Rows
-                d1 = row("Year")
+                d1 = row("Year") & ""
                 d2 = Val(row("DocCount") & "").ToString
                 d2 = d2.PadLeft(12, " ")
                 WriteConversionLog(0, String.Empty, d1, Trim(d2), String.Empty, String.Empty, temp, ConversionSections.Documents.ToString, EventType.Record_Balancing.ToString.Replace("_", " "))
@@ -2024,7 +2024,7 @@ ParseTime:
             WriteReportEntry(temp & ":")
             WriteReportEntry("Year     Total Records    Docs w/ Images    Docs w/o Images    Total Images")
             For Each row In dt.Rows
-                d1 = row("Year")
+                d1 = row("Year") & ""
                 d2 = Val(row("ImageCount") & "").ToString
                 sSql = "SELECT COUNT(Documents.DocID) FROM Documents WHERE DocID IN(SELECT DocID FROM Images) AND DATEPART([YEAR], RecordDateTime) = '" & d1 & "'"
                 cmd.CommandText = sSql
@@ -2165,7 +2165,7 @@ ParseTime:
         Dim recDate As Date?
         For Each dr In dx.Rows
             dn = dr("DocNumber")
-            dp = Trim(dr("DocNumberPadded"))
+            dp = Trim(dr("DocNumberPadded") & "")
             did = Val(dr("DocID") & "")
             dept = Val(dr("DepartmentID") & "")
 

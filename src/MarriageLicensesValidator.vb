@@ -197,6 +197,7 @@ Public Class MarriageLicensesValidator
     End Sub
 
     Public Sub setRecordedDocID(ByVal RecID As Integer)
+        iRecordedDocID = RecID
     End Sub
 
     Public Sub setCeremonyState(ByVal State As String,
@@ -331,7 +332,7 @@ Public Class MarriageLicensesValidator
                              ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                             ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
         If Not String.IsNullOrEmpty(RecordedBy) Then
-            Dim userID As Integer = GlobalMethods.GetUserID(con, Cleaner.cleanText(RecordedBy, logs, logTemplate))
+            iRecordedBy = GlobalMethods.GetUserID(con, Cleaner.cleanText(RecordedBy, logs, logTemplate))
         End If
     End Sub
 

@@ -15,9 +15,9 @@ Public Class MarriageTests
         Assert.Equal({"1001|Marriage|5/4/2020 10:30:00 AM", "1002|Marriage|6/1/2021 12:00:00 AM"},
                      db.Rows("SELECT DocNumber, DeptName, RecordDateTime FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID ORDER BY DocNumber").
                          Select(Function(r) r(0) & "|" & r(1) & "|" & CDate(r(2)).ToString(DATE_FORMAT_TIME)).ToArray())
-        Dim lic = db.Rows("SELECT l.LicenseID, l.DocID, d.DocID, l.RecordedDate, l.ApplicationDate, l.MarriageDate, u.UserName, l.CeremonyState " &
+        Dim lic = db.Rows("SELECT l.LicenseID, l.DocID, d.DocID, l.RecordedDate, l.ApplicationDate, l.MarriageDate, u.UserName, l.CeremonyState, l.RecordedDocID, l.RecordedBy " &
                           "FROM MarriageLicenses l JOIN Documents d ON d.DocNumber = l.LicenseNumber JOIN Users u ON u.UserID = l.IssuedBy WHERE l.LicenseNumber = '1001'").Single()
-        Assert.Equal(lic(1), lic(2))
+        Assert.Equal({lic(1), lic(1), 2}, {lic(2), lic(8), lic(9)})
         Assert.Equal({New Date(2020, 5, 4, 10, 30, 0), New Date(2020, 4, 20), New Date(2020, 5, 2)}, {CDate(lic(3)), CDate(lic(4)), CDate(lic(5))})
         Assert.Equal({"ADMIN", "1"}, {CStr(lic(6)), CStr(lic(7))})
         Assert.Equal(2, CInt(db.Scalar("SELECT COUNT(*) FROM MarriageLicenses")))

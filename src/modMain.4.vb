@@ -411,6 +411,7 @@ Partial Module modMain
         iDepartmentID = GetDepartmentID(conDest, "Military Discharge")
 
         Do While dr.Read
+            count += 1
             Dim docNum As String = String.Empty
             Dim sBook As String = String.Empty
             Dim sImageFileName As String = String.Empty

@@ -362,10 +362,10 @@ Partial Module modMain
             If fullName.ToUpper.EndsWith(".TIF") Then
 
                 Dim strOther As String = String.Empty
-                Dim filename = fullName.Substring(fullName.LastIndexOf("\") + 1, fullName.Length - (fullName.LastIndexOf("\") + 1))
+                Dim filename = fullName.Substring(fullName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1, fullName.Length - (fullName.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1))
                 ' This assumes the root was entered without a trailing backslash; the +1 skips the
                 ' separator. For example, root C:\img and file C:\img\B12\0001.TIF give B12.
-                Dim fileFolder = fullName.Substring(strSrcRoot.Length + 1, fullName.LastIndexOf("\") - (strSrcRoot.Length + 1))
+                Dim fileFolder = fullName.Substring(strSrcRoot.Length + 1, fullName.LastIndexOf(IO.Path.DirectorySeparatorChar) - (strSrcRoot.Length + 1))
 
                 If fileFolder.Contains("\") Then
                     ' Keeps only the last folder segment. For example, Vol1\B12 gives B12.
@@ -575,7 +575,7 @@ Partial Module modMain
             ' Only documents with a positive Pages value get their images processed; a null Pages
             ' reads as 0.
             If pages > 0 Then
-                ProcessImagesFromFile(drImages, conDest, cmdDest, strSrcRoot, strImageFileName, path, fileAction, numImagesProcessed, numImages, logs, docID, fileSequence, 0)
+                ProcessImagesFromFile(drImages, conDest, cmdDest, strSrcRoot, strImageFileName, path, fileAction, numImagesProcessed, numImages, logs, docID, 1, 0)
             End If
 
         End While

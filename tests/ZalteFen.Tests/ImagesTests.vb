@@ -9,11 +9,14 @@ Public Class ImagesTests
     Implements IDisposable
     Private Const ImagesSql As String = "SELECT d.DocNumber, i.PageNumber, i.RelativePath, i.FileName FROM Images i JOIN Documents d ON d.DocID = i.DocID ORDER BY d.DocNumber, i.PageNumber"
 
-    ''' <summary>Copies tests/data/images to a folder of the test's own and fills the window's image fields.</summary>
+    ''' <summary>
+    ''' Copies the files of tests/data/images that these jobs read (the list file, schema.ini and the
+    ''' book folders) to a folder of the test's own and fills the window's image fields.
+    ''' </summary>
     Private Shared Function ImageFolder(db As TestDb, choice As RadioButton) As String
         Dim source = Path.Combine(TestDb.Data, "images")
         Dim folder = Path.Combine(Path.GetTempPath(), db.Name, "images")
-        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories).Where(Function(p) {"", "B12", "DIS1", "V1"}.Contains(Path.GetDirectoryName(p.Substring(source.Length + 1))))
             Directory.CreateDirectory(Path.GetDirectoryName(folder & f.Substring(source.Length)))
             File.Copy(f, folder & f.Substring(source.Length))
         Next

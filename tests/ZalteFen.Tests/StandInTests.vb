@@ -62,5 +62,20 @@ Public Class StandInTests
             Assert.Equal({"1001 Hale", "1002 Ortiz", "1003-AMENDED-AND-REFILED Moss"}, births)
             Assert.Throws(Of OdbcException)(Function() New OdbcCommand("SELECT * FROM [NoSuchFile.csv]", con).ExecuteReader())
         End Using
+        ' KPImages.txt has no header row: the folder's schema.ini names its columns, Page as Text.
+        Dim folder = Path.Combine(Path.GetTempPath(), db.Name)
+        Directory.CreateDirectory(folder)
+        File.Copy(Path.Combine(TestDb.Data, "images", "schema.ini"), Path.Combine(folder, "schema.ini"))
+        File.WriteAllLines(Path.Combine(folder, "KPImages.txt"), {"0035, B12, 0035.TIF", "0031A, B12, 0031A.TIF", "0031, B12, 0031.TIF", "0001, V1, 0001.tif"})
+        Using con As New OdbcConnection(TEXT_CONSTR & folder)
+            con.Open()
+            Dim pages As New List(Of String)
+            Using rdr = New OdbcCommand("SELECT * FROM [KPImages.txt] WHERE LEN([Page]) = 4 ORDER BY Book, Page", con).ExecuteReader()
+                While rdr.Read()
+                    pages.Add(GetDataField(rdr, "Book") & " " & GetDataField(rdr, "Page"))
+                End While
+            End Using
+            Assert.Equal({"B12 0031", "B12 0035", "V1 0001"}, pages)
+        End Using
     End Sub
 End Class

@@ -6,36 +6,14 @@ Imports System.Drawing.Imaging
 ''' image folder's Birth\&lt;number&gt; and Death\&lt;number&gt; folders.
 ''' </summary>
 Public Class BirthDeathTests
-    Implements IDisposable
-
-    ' The window is shared by the whole run: leave its log empty for the next test.
-    Public Sub Dispose() Implements IDisposable.Dispose
-        TestDb.Window.lstLog.Items.Clear()
-    End Sub
-
     ' Fills in the window as a user does: the sample text folder, a copy of the sample image folder and
     ' the copy/move choice; the instruments the jobs look up go into the destination.
     Private Shared Function Prepare(db As TestDb, move As Boolean) As String
         db.RunFile("birthdeath.sql")
-        Dim sample = Path.Combine(TestDb.Data, "images")
-        Dim images = Path.Combine(Path.GetTempPath(), db.Name, "images")
-        For Each dept In {"Birth", "Death"}
-            For Each f In Directory.GetFiles(Path.Combine(sample, dept), "*", SearchOption.AllDirectories)
-                Dim target = images & f.Substring(sample.Length)
-                Directory.CreateDirectory(Path.GetDirectoryName(target))
-                File.Copy(f, target)
-            Next
-        Next
         TestDb.Window.txtSrcText.Text = Path.Combine(TestDb.Data, "text")
-        TestDb.Window.txtSrcImages.Text = images
         TestDb.Window.radCopy.Checked = Not move
         TestDb.Window.radMove.Checked = move
-        TestDb.Window.lstLog.Items.Clear()
-        Return images
-    End Function
-
-    Private Shared Function Log() As String
-        Return String.Join(";", TestDb.Window.lstLog.Items.Cast(Of Object))
+        Return db.CopyImages("Birth", "Death")
     End Function
 
     Private Shared Function Joined(rows As List(Of Object())) As String()
@@ -48,7 +26,7 @@ Public Class BirthDeathTests
         Dim images = Prepare(db, False)
         TestDb.Window.btnBirths.PerformClick()
         Dim nl = Environment.NewLine
-        Assert.Equal("Births: finished", Log())
+        Assert.Equal("Births: finished", TestDb.Log())
         Assert.Equal({"1001|1950-03-10|R-17|Born at home" & nl & "DOCUMENT: ORIGINAL" & nl & "CERTIFICATE NUMBER: 50-001|Birth|1001|BIRTH CERTIFICATE|B12|34|V1",
                       "1002|1951-12-01|R-18|DOCUMENT: DELAYED" & nl & "CERTIFICATE NUMBER: 51-044|Birth|1002|BIRTH CERTIFICATE|B12|35|V1"},
                      Joined(db.Rows("SELECT d.DocNumber, d.RecordDateTime, d.FileNumber, d.Notes, p.DeptName, k.DocumentID, i.Name, di.Book, di.Page, di.VolCert " &
@@ -79,7 +57,7 @@ Public Class BirthDeathTests
         Dim images = Prepare(db, True)
         TestDb.Window.btnDeaths.PerformClick()
         Dim nl = Environment.NewLine
-        Assert.Equal("Deaths: finished", Log())
+        Assert.Equal("Deaths: finished", TestDb.Log())
         Assert.Equal({"2001|1951-02-05|51-D-7|DOCUMENT: ORIGINAL" & nl & "Place of Death: County Hospital" & nl & "Cemetary: IOOF Cemetery" & nl & "Plot: B-12" & nl &
                           "Occupation: Farmer" & nl & "Address: 12 Elm St" & nl & "Informant: Ada Hale|Death|2001|DEATH CERTIFICATE|D4|10|V2",
                       "2002|1952-07-20|52-D-3|Copy on file" & nl & "DOCUMENT: ORIGINAL" & nl & "Maiden Name: Lopez|Death|2002|DEATH CERTIFICATE|D4|11|V2"},
@@ -102,7 +80,7 @@ Public Class BirthDeathTests
         Dim db As New TestDb
         Prepare(db, False)
         TestDb.Window.btnBirthsAndDeaths.PerformClick()
-        Assert.Equal("Births and deaths: finished", Log())
+        Assert.Equal("Births and deaths: finished", TestDb.Log())
         Assert.Equal({"Birth|Birth|1001", "Birth|Birth|1002", "Death|Death|2001", "Death|Death|2002"},
                      Joined(db.Rows("SELECT p.DeptName, b.RecordType, k.DocumentID FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID " &
                                     "JOIN BirthAndDeath b ON b.DocID = d.DocID JOIN ConversionKey k ON k.DocID = d.DocID ORDER BY d.DocNumber")))

@@ -6,34 +6,13 @@ Imports System.Windows.Forms
 ''' documents of tests/data/images.sql.
 ''' </summary>
 Public Class ImagesTests
-    Implements IDisposable
     Private Const ImagesSql As String = "SELECT d.DocNumber, i.PageNumber, i.RelativePath, i.FileName FROM Images i JOIN Documents d ON d.DocID = i.DocID ORDER BY d.DocNumber, i.PageNumber"
 
-    ''' <summary>
-    ''' Copies the files of tests/data/images that these jobs read (the list file, schema.ini and the
-    ''' book folders) to a folder of the test's own and fills the window's image fields.
-    ''' </summary>
+    ''' <summary>A copy of the list file, schema.ini and book folders that these jobs read, and the window's image fields.</summary>
     Private Shared Function ImageFolder(db As TestDb, choice As RadioButton) As String
-        Dim source = Path.Combine(TestDb.Data, "images")
-        Dim folder = Path.Combine(Path.GetTempPath(), db.Name, "images")
-        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories).Where(Function(p) {"", "B12", "DIS1", "V1"}.Contains(Path.GetDirectoryName(p.Substring(source.Length + 1))))
-            Directory.CreateDirectory(Path.GetDirectoryName(folder & f.Substring(source.Length)))
-            File.Copy(f, folder & f.Substring(source.Length))
-        Next
-        TestDb.Window.txtSrcImages.Text = folder
         TestDb.Window.chkRelated.Checked = False
         choice.Checked = True
-        TestDb.Window.lstLog.Items.Clear()
-        Return folder
-    End Function
-
-    ' Leaves the window's log empty for the next test.
-    Public Sub Dispose() Implements IDisposable.Dispose
-        TestDb.Window.lstLog.Items.Clear()
-    End Sub
-
-    Private Shared Function Log() As String
-        Return String.Join(";", TestDb.Window.lstLog.Items.Cast(Of Object))
+        Return db.CopyImages("B12", "DIS1", "V1")
     End Function
 
     ''' <summary>Each Images row as "DocNumber page RelativePath\FileName: what that file under resource_path\Images holds".</summary>
@@ -52,7 +31,7 @@ Public Class ImagesTests
         Dim folder = ImageFolder(db, TestDb.Window.radCopy)
         File.Delete(Path.Combine(folder, "KPImages.txt"))
         TestDb.Window.btnImageDataFile.PerformClick()
-        Assert.Equal("Image data file: finished", Log())
+        Assert.Equal("Image data file: finished", TestDb.Log())
         ' The sample KPImages.txt that the next jobs read is this job's output.
         Assert.Equal(DataFileLines(Path.Combine(TestDb.Data, "images")), DataFileLines(folder))
         Assert.Contains("0031A, B12, 0031A.TIF", DataFileLines(folder))
@@ -79,7 +58,7 @@ Public Class ImagesTests
         Threading.Thread.Sleep(1000) ' progress shows at most once a second
         TestDb.Window.btnMilitaryDischarges.PerformClick()
         RemoveHandler TestDb.Window.lblStatus.TextChanged, seen
-        Assert.Equal("Military discharges: finished", Log())
+        Assert.Equal("Military discharges: finished", TestDb.Log())
         Assert.Contains("Converting images for doc DIS10007 Percent: 33% Count: 1 (", status.FirstOrDefault(Function(s) s.StartsWith("Converting")))
         Dim docs = db.Rows("SELECT d.DocNumber, p.DeptName, d.RecordDateTime, n.Code, i.Book, i.Page FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID JOIN DocInstruments i ON i.DocID = d.DocID JOIN Instruments n ON n.InstrumentID = i.InstrumentID WHERE p.DeptName = 'Military Discharge' ORDER BY d.DocNumber")
         Assert.Equal({"DIS10007|Military Discharge|1/1/1800|DD214|DIS1|0007", "DIS10008|Military Discharge|1/1/1800|DD214|DIS1|0008"},
@@ -96,7 +75,7 @@ Public Class ImagesTests
         db.RunFile("images.sql")
         ImageFolder(db, TestDb.Window.radCopy)
         TestDb.Window.btnImagesFromFile.PerformClick()
-        Assert.Equal("Images from file: finished", Log())
+        Assert.Equal("Images from file: finished", TestDb.Log())
         Assert.Equal({"2011-31 1 Recording\2011\Mar\07\2011-31-0001: B12/0031.TIF",
                       "2011-31 2 Recording\2011\Mar\07\2011-31-0002: B12/0031A.TIF",
                       "2011-31 3 Recording\2011\Mar\07\2011-31-0003: B12/0031B.TIF",
@@ -113,7 +92,7 @@ Public Class ImagesTests
         ' again, each as its document's first page, so each third page keeps its own file.
         File.WriteAllLines(Path.Combine(folder, "KPImages.txt"), {"0031, B12, 0031.TIF", "0031A, B12, 0031A.TIF", "0031B, B12, 0031B.TIF", "0035, B12, 0035.TIF", "0035A, B12, 0035A.TIF"})
         TestDb.Window.btnImagesFromFile.PerformClick()
-        Assert.Equal("Images from file: finished", Log())
+        Assert.Equal("Images from file: finished", TestDb.Log())
         Dim day = Path.Combine(db.Resources, "Images", "Recording", "2011", "Mar")
         Assert.Equal("B12/0031A.TIF", File.ReadAllText(Path.Combine(day, "07", "2011-31-0003")))
         Assert.Equal("B12/0035A.TIF", File.ReadAllText(Path.Combine(day, "08", "2011-35-0003")))
@@ -142,7 +121,7 @@ Public Class ImagesTests
         db.RunFile("images.sql")
         ImageFolder(db, TestDb.Window.radCopy)
         TestDb.Window.btnImages.PerformClick()
-        AppDomain.CurrentDomain.SetData("result", {Log()}.Concat(Landed(db.Rows(ImagesSql), db.Resources)).ToArray())
+        AppDomain.CurrentDomain.SetData("result", {TestDb.Log()}.Concat(Landed(db.Rows(ImagesSql), db.Resources)).ToArray())
     End Sub
 
     <Fact>
@@ -154,7 +133,7 @@ Public Class ImagesTests
         Directory.CreateDirectory(Path.GetDirectoryName(existing))
         File.WriteAllText(existing, "earlier")
         TestDb.Window.btnImagesFromFile.PerformClick()
-        Assert.Equal("2011-31-0001 image file already exists;Images from file: finished", Log())
+        Assert.Equal("2011-31-0001 image file already exists;Images from file: finished", TestDb.Log())
         Assert.Equal("earlier", File.ReadAllText(existing))
         Assert.Equal(5, db.Scalar("SELECT COUNT(*) FROM Images")) ' the skipped page's row is stored all the same
         TestDb.Window.radCopy.Checked = True
@@ -170,7 +149,7 @@ Public Class ImagesTests
         Dim folder = ImageFolder(db, TestDb.Window.radMove)
         File.Delete(Path.Combine(folder, "DIS1", "0008_1.tif"))
         TestDb.Window.btnMilitaryDischarges.PerformClick()
-        Assert.Equal("Military discharges: finished", Log())
+        Assert.Equal("Military discharges: finished", TestDb.Log())
         Assert.Equal({"DIS10007 1 Military Discharge\1800\Jan\01\DIS10007-0001.tif: DIS1/0007_1.tif",
                       "DIS10007 2 Military Discharge\1800\Jan\01\DIS10007-0002.tif: DIS1/0007_2.tif"}, Landed(db.Rows(ImagesSql), db.Resources))
         Assert.Equal(1, db.Scalar("SELECT COUNT(*) FROM Documents WHERE DocNumber = 'DIS10008'"))

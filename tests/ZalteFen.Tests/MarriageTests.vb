@@ -1,10 +1,9 @@
 Public Class MarriageTests
     Private Shared Function Run(db As TestDb, folder As String) As String
         db.RunFile("marriage.sql")
-        TestDb.Window.lstLog.Items.Clear()
         TestDb.Window.txtSrcText.Text = folder
         TestDb.Window.btnMarriageLicenses.PerformClick()
-        Return String.Join(";", TestDb.Window.lstLog.Items.Cast(Of Object))
+        Return TestDb.Log()
     End Function
 
     <Fact>

@@ -9,7 +9,7 @@ Public Class PartiesLegalsTests
         db.RunFile("parties.sql")
         TestDb.Source("source/parties.sql")
         button.PerformClick()
-        Return String.Join(";", TestDb.Window.lstLog.Items.Cast(Of Object))
+        Return TestDb.Log()
     End Function
 
     <Fact>

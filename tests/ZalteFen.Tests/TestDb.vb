@@ -47,6 +47,28 @@ Public Class TestDb
     Private Sub New(empty As Object)
     End Sub
 
+''' <summary>
+    ''' Copies the files of tests/data/images (the list file and schema.ini) and of the named folders
+    ''' under it to an image folder of this database's own, and points the window's image folder at it.
+    ''' </summary>
+    Public Function CopyImages(ParamArray folders() As String) As String
+        Dim source = Path.Combine(Data, "images")
+        Dim images = Path.Combine(Path.GetTempPath(), Name, "images")
+        For Each f In Directory.GetFiles(source, "*", SearchOption.AllDirectories)
+            Dim relative = f.Substring(source.Length + 1)
+            If relative.Contains(Path.DirectorySeparatorChar) AndAlso Not folders.Contains(relative.Split(Path.DirectorySeparatorChar)(0)) Then Continue For
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(images, relative)))
+            File.Copy(f, Path.Combine(images, relative))
+        Next
+        Window.txtSrcImages.Text = images
+        Return images
+    End Function
+
+    ''' <summary>The lines the jobs wrote to the window's log, joined by ";".</summary>
+    Public Shared Function Log() As String
+        Return String.Join(";", Window.lstLog.Items.Cast(Of Object))
+    End Function
+
     Private Shared Function FindRoot() As String
         Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until File.Exists(Path.Combine(d.FullName, "ConversionStorage", "Schema.sql"))

@@ -4,32 +4,21 @@
 ''' </summary>
 Public Class VaultIndexTests
     Private ReadOnly db As New TestDb
-    Private ReadOnly images As String = Path.Combine(Path.GetTempPath(), db.Name, "images")
+    Private ReadOnly images As String = db.CopyImages("Vault Deeds", "Vault Plats", "Index Grantor", "Index Grantee")
 
     Public Sub New()
-        For Each f In Directory.GetFiles(Path.Combine(TestDb.Data, "images"), "*", SearchOption.AllDirectories)
-            Dim target = images & f.Substring(Path.Combine(TestDb.Data, "images").Length)
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            File.Copy(f, target)
-        Next
         TestDb.Source("source/vault.sql")
-        TestDb.Window.txtSrcImages.Text = images
         TestDb.Window.radCopy.Checked = True
-        TestDb.Window.lstLog.Items.Clear()
     End Sub
 
     Private Function Resource(ParamArray parts() As String) As String
         Return Path.Combine({db.Resources, "Images"}.Concat(parts).ToArray())
     End Function
 
-    Private Function Log() As String
-        Return String.Join(";", TestDb.Window.lstLog.Items.Cast(Of Object))
-    End Function
-
     <Fact>
     Public Sub BookVaultButtonBuildsFolderTreeAndCopiesEachPage()
         TestDb.Window.btnBookVault.PerformClick()
-        Assert.Equal("Book vault: finished", Log())
+        Assert.Equal("Book vault: finished", TestDb.Log())
         Assert.Equal({"1|Vault Deeds|", "2|Book 1|1", "3|Book 2|1", "4|Vault Plats|", "5|Book 1|4"},
                      db.Rows("SELECT BookVaultID, Name, ParentID FROM BookVault ORDER BY BookVaultID").Select(Function(r) r(0) & "|" & r(1) & "|" & If(IsDBNull(r(2)), "", r(2))).ToArray())
         Assert.Equal({"2|Book Vault\Vault Deeds\Book 1|0001.tif|1", "2|Book Vault\Vault Deeds\Book 1|0002.tif|2",
@@ -42,7 +31,7 @@ Public Class VaultIndexTests
     <Fact>
     Public Sub HistoricalIndexButtonBuildsListingsAndCopiesEachPage()
         TestDb.Window.btnHistoricalIndex.PerformClick()
-        Assert.Equal("Historical index: finished", Log())
+        Assert.Equal("Historical index: finished", TestDb.Log())
         Assert.Equal({"1|Index Grantor|", "2|1900-1909|1", "3|1910-1919|1", "4|Index Grantee|", "5|1900-1909|4"},
                      db.Rows("SELECT HistoricalIndexListingID, Name, ParentID FROM HistoricalIndexListings ORDER BY HistoricalIndexListingID").Select(Function(r) r(0) & "|" & r(1) & "|" & If(IsDBNull(r(2)), "", r(2))).ToArray())
         Assert.Equal({"2|Historical Index\Index Grantor\1900-1909|0001.tif|1", "2|Historical Index\Index Grantor\1900-1909|0002.tif|2",
@@ -68,7 +57,7 @@ Public Class VaultIndexTests
     Public Sub HistoricalIndexSkipsARowWhoseImageIsMissing()
         File.Delete(Path.Combine(images, "Index Grantor", "1910-1919", "p1.tif"))
         TestDb.Window.btnHistoricalIndex.PerformClick()
-        Assert.Equal("Historical index: finished", Log())
+        Assert.Equal("Historical index: finished", TestDb.Log())
         Assert.Equal(3, CInt(db.Scalar("SELECT HistoricalIndexListingID FROM HistoricalIndexListings WHERE Name = '1910-1919'")))
         Assert.Equal({"0001.tif", "0002.tif", "0004.tif"}, db.Rows("SELECT FileName FROM HistoricalIndexImages ORDER BY FileName").Select(Function(r) r(0).ToString).ToArray())
         Assert.False(File.Exists(Resource("Historical Index", "Index Grantor", "1910-1919", "0003.tif")))

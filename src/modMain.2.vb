@@ -557,9 +557,9 @@ Partial Module modMain
             ProcessBirth(drIN, conDest, icount, rowcount, logs)
         End While
         drIN.Close()
-        ' Fill adds rows to whatever the table already holds, so without this clear the death
-        ' count would include the birth rows.
-        dtIN.Clear()
+        ' Fill adds rows to whatever the table already holds, and keeps its columns and their types,
+        ' so the reset drops the birth rows and columns before DEATH.txt is read.
+        dtIN.Reset()
 
         ' Progress counters restart so the death pass reports its own position and total.
         rowcount = 0

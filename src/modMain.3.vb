@@ -104,18 +104,6 @@ Partial Module modMain
                 DocumentInstruments.StoreDocumentInstrument(docInstrument)
                 InsertEventLogs(conDest, documentId, currentLog.DocNumber, 1, 0)
             End If
-            ' The logs are written with this record's id and cleared so they are not attached to
-            ' the next record; documentId stays 0 if the insert failed.
-            If logs.Any() Then
-                'add the docId to the logs.
-                For Each log As ConversionLog In logs
-                    log.DocID = documentId
-                Next
-                'save the logs to the db
-                ConversionLogProvider.StoreConversionLogs(logs)
-                'clear the logs since they've been writen to the db.
-                logs.Clear()
-            End If
             'death information
             bdValidator.setDocID(documentId)
             bdValidator.setRecordType("Death", True, logs, currentLog)
@@ -144,6 +132,18 @@ Partial Module modMain
             ' The failed record is logged with DocID 0 and the caller moves on to the next one.
             WriteConversionLog(0, currentLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred creating death record", ConversionSections.Death.ToString(), EventType.Exception.ToString())
         End Try
+        ' The logs are written with this record's id and cleared so they are not attached to
+        ' the next record; documentId stays 0 if the insert failed.
+        If logs.Any() Then
+            'add the docId to the logs.
+            For Each log As ConversionLog In logs
+                log.DocID = documentId
+            Next
+            'save the logs to the db
+            ConversionLogProvider.StoreConversionLogs(logs)
+            'clear the logs since they've been writen to the db.
+            logs.Clear()
+        End If
 
 
     End Sub

@@ -282,6 +282,7 @@ Partial Module modMain
         Try
             sDocNumber = GetDataField(dr, "DocNumber")
             iDocId = GetDocID(conDest, sDocNumber)
+            log.DocNumber = sDocNumber
 
             legalValidator.setDocID(iDocId)
 
@@ -639,6 +640,9 @@ Partial Module modMain
             ' InsertDocRecord logs its own failure and returns 0 rather than throwing, so the
             ' license and parties below still run with doc id 0.
             iDocID = InsertDocRecord(conDest, docToLegVal)
+            If iDocID > 0 Then
+                DataController.DocumentInstruments.StoreDocumentInstrument(documentsValidator.ValidateDocInstrument(iDocID))
+            End If
 
             ' Validator log entries are created before the document id exists, so each one is
             ' stamped with the id here before it is stored. If the document insert failed, the id

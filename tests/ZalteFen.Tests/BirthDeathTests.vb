@@ -27,8 +27,8 @@ Public Class BirthDeathTests
         TestDb.Window.btnBirths.PerformClick()
         Dim nl = Environment.NewLine
         Assert.Equal("Births: finished", TestDb.Log())
-        Assert.Equal({"1001|1950-03-10|R-17|Born at home" & nl & "DOCUMENT: ORIGINAL" & nl & "CERTIFICATE NUMBER: 50-001|Birth|1001|BIRTH CERTIFICATE|B12|34|V1",
-                      "1002|1951-12-01|R-18|DOCUMENT: DELAYED" & nl & "CERTIFICATE NUMBER: 51-044|Birth|1002|BIRTH CERTIFICATE|B12|35|V1"},
+        Assert.Equal({"1001|1950-03-10|R-17|Born at home" & nl & "DOCUMENT: ORIGINAL" & nl & "CERTIFICATE NUMBER: 50-001|Birth|1001|BIRTH CERTIFICATE|B12|34|1",
+                      "1002|1951-12-01|R-18|DOCUMENT: DELAYED" & nl & "CERTIFICATE NUMBER: 51-044|Birth|1002|BIRTH CERTIFICATE|B12|35|1"},
                      Joined(db.Rows("SELECT d.DocNumber, d.RecordDateTime, d.FileNumber, d.Notes, p.DeptName, k.DocumentID, i.Name, di.Book, di.Page, di.VolCert " &
                                     "FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID JOIN ConversionKey k ON k.DocID = d.DocID AND k.Department = 'Birth' " &
                                     "JOIN DocInstruments di ON di.DocID = d.DocID JOIN Instruments i ON i.InstrumentID = di.InstrumentID ORDER BY d.DocNumber")))
@@ -65,9 +65,12 @@ Public Class BirthDeathTests
                                     "FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID JOIN ConversionKey k ON k.DocID = d.DocID AND k.Department = 'Death' " &
                                     "JOIN DocInstruments di ON di.DocID = d.DocID JOIN Instruments i ON i.InstrumentID = di.InstrumentID ORDER BY d.DocNumber")))
         Assert.Equal({"2001|Death|Walter|Hale|male|123456789|1880-01-02|1951-02-03|County Hospital|IOOF Cemetery|B-12|Ada Hale",
-                      "2002|Death|Ana|Ortiz|female||1890-06-09|1952-07-14||||"},
+                      "2002|Death|Ana|Ortiz de la Vega y Montenegro del Valle de San Bar|female||1890-06-09|1952-07-14||||"},
                      Joined(db.Rows("SELECT d.DocNumber, b.RecordType, b.FirstName, b.LastName, b.Gender, b.SSN, b.BirthDate, b.DeathDate, b.PlaceOfDeath, b.Cemetery, b.Plot, b.Informant " &
                                     "FROM BirthAndDeath b JOIN Documents d ON d.DocID = b.DocID ORDER BY d.DocNumber")))
+        ' The last record's over-long last name is logged against its own document.
+        Assert.Equal({"2002|2002|Value Too Long"},
+                     Joined(db.Rows("SELECT d.DocNumber, l.DocNumber, l.Comment FROM ConversionLog l JOIN Documents d ON d.DocID = l.DocID WHERE l.Type = 'Truncation'")))
         Assert.Equal({"2001|1|2001-0001.tif|Death\1951\Feb\05"},
                      Joined(db.Rows("SELECT d.DocNumber, m.PageNumber, m.FileName, m.RelativePath FROM Images m JOIN Documents d ON d.DocID = m.DocID")))
         Assert.True(File.Exists(Path.Combine(db.Resources, "Images", "Death", "1951", "Feb", "05", "2001-0001.tif")))
@@ -76,7 +79,7 @@ Public Class BirthDeathTests
     End Sub
 
     <Fact>
-    Public Sub BirthsAndDeathsButtonRunsBothFiles()
+    Public Sub BirthsAndDeathsButtonRunsBothFilesThoughVolCertIsANumberInOneAndTextInTheOther()
         Dim db As New TestDb
         Prepare(db, False)
         TestDb.Window.btnBirthsAndDeaths.PerformClick()

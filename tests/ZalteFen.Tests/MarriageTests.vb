@@ -20,6 +20,9 @@ Public Class MarriageTests
         Assert.Equal({New Date(2020, 5, 4, 10, 30, 0), New Date(2020, 4, 20), New Date(2020, 5, 2)}, {CDate(lic(3)), CDate(lic(4)), CDate(lic(5))})
         Assert.Equal({"ADMIN", "1"}, {CStr(lic(6)), CStr(lic(7))})
         Assert.Equal(2, CInt(db.Scalar("SELECT COUNT(*) FROM MarriageLicenses")))
+        Assert.Equal({"1001|ML|M12|34|V3", "1002|ML|M13|2|"},
+                     db.Rows("SELECT d.DocNumber, i.Code, di.Book, di.Page, di.VolCert FROM DocInstruments di JOIN Documents d ON d.DocID = di.DocID " &
+                             "JOIN Instruments i ON i.InstrumentID = di.InstrumentID ORDER BY d.DocNumber").Select(Function(r) String.Join("|", r)).ToArray())
         Assert.Equal({"2|Anna|Cole|Tom Cole|1|1", "2|Anna|Cole|Ruth Cole|2|2", "1|Ben|Reed|Carl Reed|1|2", "1|Ben|Reed|Jane Reed|2|1"},
                      db.Rows("SELECT p.Type, p.FirstName, p.LastName, m.FullName, m.TypeID, m.POB FROM MarriageParties p JOIN MarriagePartyParents m ON m.PartyID = p.PartyID " &
                              "WHERE p.LicenseID = @p0 ORDER BY m.ParentID", lic(0)).Select(Function(r) String.Join("|", r)).ToArray())

@@ -8,9 +8,6 @@ Namespace CSAImaging
     ''' in four digits counting from startPage, and ".tif" ("Death\12345", page 3: 12345-0003.tif).
     ''' </summary>
     Public Class TIFFUtility
-        Public Sub New()
-        End Sub
-
         Public Sub SplitMultiPageTiff(ByVal sourceFile As String, ByVal srcFolder As String, ByVal startPage As Integer, ByVal outputFolder As String)
             Dim pageName As String = outputFolder & srcFolder.Substring(srcFolder.IndexOf("\") + 1) & "-"
             ' GDI+ under Mono (libgdiplus) takes the path as given, so "\" becomes the local separator.

@@ -4,7 +4,6 @@ Public Enum SqlType
     Int
     Bit
     Float
-    Money
     Dec
     DateTime
     NVarChar
@@ -44,13 +43,6 @@ Public Class Store
 
     Public Sub Dispose() Implements IDisposable.Dispose
         con.Dispose()
-    End Sub
-
-    Public Sub Exec(sql As String)
-        Using cmd = con.CreateCommand()
-            cmd.CommandText = sql
-            cmd.ExecuteNonQuery()
-        End Using
     End Sub
 
     ''' <summary>Runs the statements of a batch, stopping at the first error (the last result then).</summary>
@@ -144,8 +136,6 @@ Public Class Store
             c.Type = SqlType.Int : c.Size = If(d.Contains("smallint"), 2, If(d.Contains("tinyint"), 1, 4))
         ElseIf d.StartsWith("bit") OrElse d.StartsWith("bool") Then
             c.Type = SqlType.Bit
-        ElseIf d.Contains("money") Then
-            c.Type = SqlType.Money
         ElseIf d.StartsWith("dec") OrElse d.StartsWith("numeric") Then
             c.Type = SqlType.Dec
             If m.Success Then c.Prec = CByte(m.Groups(1).Value) : c.Scale = CByte(If(m.Groups(2).Success, m.Groups(2).Value, "0"))
@@ -167,7 +157,7 @@ Public Class Store
                 If TypeOf v Is String Then Return CStr(v) = "1" OrElse String.Equals(CStr(v), "true", StringComparison.OrdinalIgnoreCase)
                 Return System.Convert.ToDouble(v, inv) <> 0
             Case SqlType.Float : Return System.Convert.ToDouble(v, inv)
-            Case SqlType.Money, SqlType.Dec : Return System.Convert.ToDecimal(v, inv)
+            Case SqlType.Dec : Return System.Convert.ToDecimal(v, inv)
             Case SqlType.DateTime : Return If(TypeOf v Is Date, v, ParseDate(System.Convert.ToString(v, inv)))
             Case Else
                 If TypeOf v Is Date Then Return CDate(v).ToString("yyyy-MM-dd HH:mm:ss.fff", inv)

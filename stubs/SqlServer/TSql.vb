@@ -1,5 +1,5 @@
-' Stand-in for Microsoft SQL Server: turns the T-SQL forms that ZalteFen's SQL uses into SQLite SQL
-' (storage.md §5.3). Anything else passes through unchanged.
+' Stand-in for Microsoft SQL Server: turns the T-SQL forms that ZalteFen's SQL uses into SQLite SQL.
+' Anything else passes through unchanged.
 Public Module TSql
     Private ReadOnly TextTypes As String() = {"NVARCHAR", "VARCHAR", "NCHAR", "CHAR", "NTEXT", "TEXT"}
     Private ReadOnly UsDate As New Regex("^(\d{1,2})/(\d{1,2})/(\d{4})(?: (\d{1,2}):(\d{2})(?::(\d{2}))? ?([AP]M)?)?$", RegexOptions.IgnoreCase)
@@ -145,15 +145,10 @@ Public Module TSql
             ElseIf Tok(t, nx) = "(" AndAlso Not t(i).StartsWith("[") Then
                 Dim close = MatchParen(t, nx)
                 Select Case u
-                    Case "DATEPART", "YEAR", "MONTH", "DAY"
-                        Dim part = u, k = nx
-                        If u = "DATEPART" Then
-                            k = NextSig(t, nx) : part = Tok(t, k)
-                            k = NextSig(t, k)
-                            For m = i + 1 To k : t(m) = "" : Next
-                        Else
-                            t(nx) = ""
-                        End If
+                    Case "DATEPART"
+                        Dim k = NextSig(t, nx), part = Tok(t, k)
+                        k = NextSig(t, k)
+                        For m = i + 1 To k : t(m) = "" : Next
                         Dim fmt As String
                         Select Case part
                             Case "YEAR", "YY", "YYYY" : fmt = "%Y"
@@ -165,20 +160,14 @@ Public Module TSql
                         End Select
                         t(i) = "CAST(strftime('" & fmt & "', " : t(close) = ") AS INTEGER)"
                     Case "LEN" : t(i) = "length(rtrim" : t(close) = "))"
-                    Case "ISNULL" : t(i) = "ifnull"
-                    Case "GETDATE"
-                        t(i) = "(strftime('%Y-%m-%d %H:%M:%f', 'now', 'localtime'))"
-                        For m = i + 1 To close : t(m) = "" : Next
                     Case "IDENT_CURRENT"
                         Dim name = String.Concat(t.GetRange(nx + 1, close - nx - 1)).Trim().Trim("'"c)
                         If name.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) Then name = name.Substring(4)
                         t(i) = identCurrent(name.Trim("["c, "]"c))
                         For m = i + 1 To close : t(m) = "" : Next
-                    Case "NVARCHAR", "VARCHAR", "VARBINARY"
+                    Case "NVARCHAR"
                         If Tok(t, NextSig(t, nx)) = "MAX" Then t(NextSig(t, nx)) = "2147483647"
                 End Select
-            ElseIf u = "CLUSTERED" OrElse u = "NONCLUSTERED" Then
-                t(i) = ""
             ElseIf t(i).StartsWith("'") AndAlso UsDate.IsMatch(t(i).Trim("'"c)) Then
                 Dim d As Date
                 If Date.TryParse(t(i).Trim("'"c), CultureInfo.GetCultureInfo("en-US"), DateTimeStyles.None, d) Then

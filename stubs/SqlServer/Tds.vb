@@ -1,11 +1,11 @@
 ' Stand-in for Microsoft SQL Server: one client connection speaking TDS 7.x ([MS-TDS]) to SqlClient:
 ' PRELOGIN (no encryption), LOGIN7 (an SSPI token is accepted unchecked), SQL batches, RPC sp_executesql,
-' transaction requests, attention; answers with SQL Server's tokens.
+' attention; answers with SQL Server's tokens.
 Imports System.Net.Sockets
 
 Public Class Session
     Private ReadOnly sock As Socket, stream As NetworkStream
-    Private packetSize As Integer = 4096, tranId As Long, inTran As Boolean
+    Private packetSize As Integer = 4096
     Private db As Store, dbName As String
     Private ReadOnly w As New BinaryWriter(New MemoryStream(), Encoding.Unicode)
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34} ' SQL_Latin1_General_CP1_CI_AS
@@ -21,13 +21,11 @@ Public Class Session
                 Dim type As Byte, status As Byte
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
-                If (status And &H18) <> 0 AndAlso inTran Then Rollback()
                 Select Case type
                     Case &H12 : Prelogin()
                     Case &H10 : Login(msg)
                     Case &H1 : Batch(msg)
                     Case &H3 : Rpc(msg)
-                    Case &HE : TransactionRequest(msg)
                     Case &H6 : Done(&HFD, &H20, 0, 0)
                     Case Else : Throw New IOException("unsupported TDS packet type " & type)
                 End Select
@@ -214,7 +212,6 @@ Public Class Session
             Case SqlType.Int : w.Write(New Byte() {&H26, CByte(c.Size)})
             Case SqlType.Bit : w.Write(New Byte() {&H68, 1})
             Case SqlType.Float : w.Write(New Byte() {&H6D, 8})
-            Case SqlType.Money : w.Write(New Byte() {&H6E, 8})
             Case SqlType.Dec : w.Write(New Byte() {&H6A, DecLen(c.Prec), c.Prec, c.Scale})
             Case SqlType.DateTime : w.Write(New Byte() {&H6F, 8})
             Case Else : w.Write(CByte(&HE7)) : w.Write(CUShort(If(c.Type = SqlType.NVarMax, &HFFFF, 8000))) : w.Write(Collation)
@@ -243,9 +240,6 @@ Public Class Session
                 End Select
             Case SqlType.Bit : w.Write(CByte(1)) : w.Write(CByte(If(CBool(v), 1, 0)))
             Case SqlType.Float : w.Write(CByte(8)) : w.Write(CDbl(v))
-            Case SqlType.Money
-                Dim x = CLng(Decimal.Round(CDec(v) * 10000D))
-                w.Write(CByte(8)) : w.Write(CInt(x >> 32)) : w.Write(CUInt(x And &HFFFFFFFFL))
             Case SqlType.Dec
                 Dim d = Decimal.Round(CDec(v), c.Scale), bits = Decimal.GetBits(Decimal.Truncate(Math.Abs(d) * CDec(10 ^ c.Scale)))
                 Dim len = DecLen(c.Prec)
@@ -266,21 +260,19 @@ Public Class Session
         End Select
     End Sub
 
-    ''' <summary>One RPC parameter value (TYPE_INFO + data) as a value SQLite binds: Long, Double, String, Byte(),
+    ''' <summary>One RPC parameter value (TYPE_INFO + data) as a value SQLite binds: Long, Double, String,
     ''' or Nothing. Dates become 'yyyy-MM-dd HH:mm:ss.fff' text, bits 0/1.</summary>
     Private Shared Function ReadValue(m As Byte(), ByRef pos As Integer) As Object
         Dim t = m(pos), start = pos, p = pos + 1, len As Integer
         Select Case t
             Case &H30, &H32 : len = 1
             Case &H34 : len = 2
-            Case &H38, &H3B, &H7A, &H3A : len = 4
-            Case &H7F, &H3E, &H3C, &H3D : len = 8
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24 : p += 1 : len = m(p) : p += 1
+            Case &H38, &H3A : len = 4
+            Case &H7F, &H3E, &H3D : len = 8
+            Case &H26, &H68, &H6D, &H6F : p += 1 : len = m(p) : p += 1
             Case &H6A, &H6C : p += 3 : len = m(p) : p += 1
-            Case &H28 : len = m(p) : p += 1
-            Case &H2A : p += 1 : len = m(p) : p += 1
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
-                Dim max = BitConverter.ToUInt16(m, p) : p += 2 + If(t = &HA5 OrElse t = &HAD, 0, 5)
+            Case &HE7, &HEF, &HA7, &HAF
+                Dim max = BitConverter.ToUInt16(m, p) : p += 7
                 Dim data As Byte() = Nothing
                 If max = &HFFFF Then
                     If BitConverter.ToUInt64(m, p) <> ULong.MaxValue Then
@@ -300,16 +292,7 @@ Public Class Session
                 End If
                 pos = p
                 If data Is Nothing Then Return Nothing
-                If t = &HE7 OrElse t = &HEF Then Return Encoding.Unicode.GetString(data)
-                If t = &HA7 OrElse t = &HAF Then Return Latin.GetString(data)
-                Return data
-            Case &H63, &H23, &H22
-                p += 4 + If(t = &H22, 0, 5)
-                Dim n = BitConverter.ToInt32(m, p) : p += 4
-                pos = p + Math.Max(n, 0)
-                If n < 0 Then Return Nothing
-                If t = &H22 Then Return m.Skip(p).Take(n).ToArray()
-                Return If(t = &H63, Encoding.Unicode, Latin).GetString(m, p, n)
+                Return If(t = &HE7 OrElse t = &HEF, Encoding.Unicode, Latin).GetString(data)
             Case Else
                 Throw New NotSupportedException("parameter type 0x" & Hex(t) & " is not supported")
         End Select
@@ -323,22 +306,12 @@ Public Class Session
                     Case 4 : Return CLng(BitConverter.ToInt32(m, p))
                     Case Else : Return BitConverter.ToInt64(m, p)
                 End Select
-            Case &H6D, &H3B, &H3E : Return If(len = 4, CDbl(BitConverter.ToSingle(m, p)), BitConverter.ToDouble(m, p))
-            Case &H6E, &H3C, &H7A
-                Dim x = If(len = 4, CLng(BitConverter.ToInt32(m, p)), (CLng(BitConverter.ToInt32(m, p)) << 32) Or BitConverter.ToUInt32(m, p + 4))
-                Return CDbl(x / 10000D)
+            Case &H6D, &H3E : Return BitConverter.ToDouble(m, p)
             Case &H6A, &H6C
                 Dim b(11) As Byte
                 Array.Copy(m, p + 1, b, 0, Math.Min(12, len - 1))
                 Dim d As New Decimal(BitConverter.ToInt32(b, 0), BitConverter.ToInt32(b, 4), BitConverter.ToInt32(b, 8), m(p) = 0, m(start + 3))
                 Return CDbl(d)
-            Case &H24 : Return New Guid(m.Skip(p).Take(16).ToArray()).ToString().ToUpperInvariant()
-            Case &H28 : Return IsoDate(New Date(1, 1, 1).AddDays(m(p) Or (CInt(m(p + 1)) << 8) Or (CInt(m(p + 2)) << 16)))
-            Case &H2A
-                Dim scale = m(start + 1), tb(7) As Byte
-                Array.Copy(m, p, tb, 0, len - 3)
-                Dim days = m(p + len - 3) Or (CInt(m(p + len - 2)) << 8) Or (CInt(m(p + len - 1)) << 16)
-                Return IsoDate(New Date(1, 1, 1).AddDays(days).AddTicks(BitConverter.ToInt64(tb, 0) * CLng(10 ^ (7 - scale))))
             Case Else ' datetime / smalldatetime
                 If len = 4 Then Return IsoDate(New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(m, p)).AddMinutes(BitConverter.ToUInt16(m, p + 2)))
                 Return IsoDate(New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(m, p)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(m, p + 4) / 0.3)))
@@ -348,35 +321,4 @@ Public Class Session
     Private Shared Function IsoDate(d As Date) As String
         Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
     End Function
-
-    ' ---- transactions (SqlConnection.BeginTransaction / Commit / Rollback) ----
-    Private Sub TransactionRequest(m As Byte())
-        Dim h = BitConverter.ToInt32(m, 0), kind = BitConverter.ToUInt16(m, h)
-        Dim id = BitConverter.GetBytes(tranId)
-        Try
-            Select Case kind
-                Case 5
-                    db.Exec("BEGIN") : inTran = True : tranId += 1
-                    EnvChange(8, BitConverter.GetBytes(tranId), New Byte() {}, True)
-                Case 7
-                    db.Exec("COMMIT") : inTran = False
-                    EnvChange(9, New Byte() {}, id, True)
-                Case 8
-                    Rollback() : EnvChange(10, New Byte() {}, id, True)
-                Case Else
-                    Throw New NotSupportedException("transaction request " & kind & " is not supported")
-            End Select
-            Done(&HFD, 0, 0, 0)
-        Catch ex As Exception
-            [Error](ex.Message, 50000) : Done(&HFD, 2, 0, 0)
-        End Try
-    End Sub
-
-    Private Sub Rollback()
-        inTran = False
-        Try
-            db.Exec("ROLLBACK")
-        Catch ex As SqliteException
-        End Try
-    End Sub
 End Class

@@ -23,6 +23,10 @@ Public Class PartiesLegalsTests
         Dim addresses = db.Rows("SELECT p.PartyName, a.Address1, a.Address2, a.City, a.State, a.Zip FROM PartyAddresses a JOIN Parties p ON p.PartyID = a.PartyID ORDER BY p.PartyName")
         Assert.Equal({"FIRST BANK|PO Box 9|Suite 2|Tulsa|OK|74101", "SMITH JOHN|12 Main St||Austin|TX|78701"},
                      addresses.Select(Function(r) String.Join("|", r)).ToArray())
+        ' The party of no document is logged, not stored.
+        Dim missing = db.Rows("SELECT DocID, DocNumber, ConversionSection, Comment, Exception FROM ConversionLog").Single()
+        Assert.Equal("0|29999999|Parties|Exception occurred writing party record|DocID needs to be set to a value", String.Join("|", missing))
+        Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM Parties WHERE PartyName IN ('NOBODY', 'NO INSTRUMENT', 'NOT A PARTY')")))
     End Sub
 
     <Fact>
@@ -32,24 +36,12 @@ Public Class PartiesLegalsTests
         Dim legals = db.Rows("SELECT l.DocID, l.Block, l.Lot, l.Twp, l.Rge, l.Sec, s.SubdivisionName, l.Notes FROM Legals l JOIN Subdivisions s ON s.SubdivisionID = l.SubdivisionID ORDER BY l.DocID, l.Block")
         Assert.Equal({"1|12|1|||14|RIVER BEND|TWP 12 NORTH", "1|3|7|12N|4W|05|OAK HILLS|NE4", "2|BLK1|2||||OAK HILLS|"},
                      legals.Select(Function(r) String.Join("|", r)).ToArray())
-    End Sub
-
-    <Fact>
-    Public Sub LegalTruncationIsLoggedAndLegalWithoutDocumentIsLoggedNotStored()
-        Run(TestDb.Window.btnLegals)
-        Dim truncation = db.Rows("SELECT ConversionSection, Type, OriginalValue, NewValue FROM ConversionLog WHERE Type = 'Truncation'").Single()
-        Assert.Equal("Legals|Truncation|BLK10|BLK1", String.Join("|", truncation))
+        ' The truncated block is logged against its document; the legal of no document is logged, not stored.
+        Dim truncation = db.Rows("SELECT ConversionSection, Type, OriginalValue, NewValue, DocNumber FROM ConversionLog WHERE Type = 'Truncation'").Single()
+        Assert.Equal("Legals|Truncation|BLK10|BLK1|2001-00102", String.Join("|", truncation))
         Dim missing = db.Rows("SELECT DocID, DocNumber, ConversionSection, Exception FROM ConversionLog WHERE Type = 'Exception'").Single()
         Assert.Equal("0|29999999|Legals", String.Join("|", missing.Take(3)))
         Assert.StartsWith("DocID must be greater than zero", missing(3))
         Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM Legals WHERE DocID = 0")))
-    End Sub
-
-    <Fact>
-    Public Sub PartyWithoutDocumentIsLoggedNotStored()
-        Run(TestDb.Window.btnParties)
-        Dim missing = db.Rows("SELECT DocID, DocNumber, ConversionSection, Comment, Exception FROM ConversionLog").Single()
-        Assert.Equal("0|29999999|Parties|Exception occurred writing party record|DocID needs to be set to a value", String.Join("|", missing))
-        Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM Parties WHERE PartyName IN ('NOBODY', 'NO INSTRUMENT', 'NOT A PARTY')")))
     End Sub
 End Class

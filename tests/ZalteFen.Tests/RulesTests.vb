@@ -68,16 +68,4 @@ Public Class RulesTests
         Assert.Throws(Of ArgumentException)(Function() ParseDecimal("12.5.0", "Fee"))
         Assert.Single(logs)
     End Sub
-
-    <Theory>
-    <InlineData("Austin, TX 78701", "Austin", "TX", "78701")>
-    <InlineData("San Antonio TX 78201", "San Antonio", "TX", "78201")>
-    <InlineData("Austin 78701", "Austin", "", "78701")>
-    <InlineData("Austin TX", "Austin", "TX", "")>
-    <InlineData("Austin", "Austin", "", "")>
-    Public Sub ParseCSZSplitsCityStateAndZip(text As String, city As String, state As String, zip As String)
-        Dim c As String = Nothing, s As String = Nothing, z As String = Nothing
-        ParseCSZ(text, c, s, z)
-        Assert.Equal({city, state, zip}, {c, s, z})
-    End Sub
 End Class

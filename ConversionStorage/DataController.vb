@@ -325,7 +325,7 @@ Namespace Global.ConversionStorage
                     "MaidenName", p.MaidenName, "BirthName", p.BirthName, "AltFirstName", p.AltFirstName,
                     "AltMiddleName", p.AltMiddleName, "AltLastName", p.AltLastName, "SSN", p.SSN, "DOB", p.DOB, "Gender", p.Gender,
                     "Street", p.Street, "City", p.City, "State", p.State, "Zip", p.Zip, "ResidenceCounty", p.ResidenceCounty,
-                    "EmailAddress", p.EmailAddress, "Telephone", p.Telephone, "POB", p.POB, "BirthPlace", p.BirthPlace,
+                    "EmailAddress", p.EmailAddress, "Telephone", p.Telephone, "POB", p.POB, "POBText", p.POBText, "BirthPlace", p.BirthPlace,
                     "BirthCounty", p.BirthCounty, "BirthCity", p.BirthCity, "MarriageCount", p.MarrigeCount, "Education", p.Education,
                     "College", p.College, "EndReasonID", p.EndReasonID, "DateEnded", p.DateEnded, "ApproximateEndDate", p.ApproximateEndDate,
                     "CourtType", p.CourtType, "PreviousMarriageLocation", p.PreviousMarriageLocation, "PreviousPartner", p.PreviousPartner,

@@ -242,6 +242,7 @@ Namespace Global.ConversionStorage.Domain
         Public Property Street As String
         Public Property City As String
         Public Property Zip As String
+        Public Property POBText As String
         Public Property BirthPlace As String
         Public Property CourtType As String
         Public Property PreviousMarriageLocation As String

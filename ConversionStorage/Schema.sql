@@ -266,6 +266,7 @@ CREATE TABLE MarriageParties (
     EmailAddress nvarchar(100) NULL,
     Telephone nvarchar(25) NULL,
     POB int NULL,
+    POBText nvarchar(10) NULL,
     BirthPlace nvarchar(150) NULL,
     BirthCounty nvarchar(100) NULL,
     BirthCity nvarchar(100) NULL,

@@ -108,12 +108,10 @@ Public Class DocumentsValidator
     ''' <remarks>DateTime,Nullable</remarks>
     Public Sub setDocumentDate(ByVal DocumentDate As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
 
-        ' DateValue runs before ParseDateTime, so text it cannot read throws InvalidCastException
-        ' instead of being logged. ParseDateTime then receives the date written back out in the
-        ' current culture, not the original input. Null or empty input leaves the previous value
-        ' in place.
+        ' Text that does not match the format is logged by ParseDateTime. Null or empty input
+        ' leaves the previous value in place.
         If Not String.IsNullOrEmpty(DocumentDate) Then
-            dtDocDate = GlobalMethods.ParseDateTime(CType(DateValue(DocumentDate), String), sDateFormat, "DocumentDate", logMessage, Nothing, logs, logTemplate)
+            dtDocDate = GlobalMethods.ParseDateTime(DocumentDate, sDateFormat, "DocumentDate", logMessage, Nothing, logs, logTemplate)
         End If
 
     End Sub

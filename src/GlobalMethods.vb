@@ -73,6 +73,7 @@ Public Module GlobalMethods
         HistoricalIndexImages
         Birth
         Death
+        Subdivisions
     End Enum
 
     ''' <summary>
@@ -814,7 +815,8 @@ Public Module GlobalMethods
         Dim sSql As String
         sSql = "SELECT RecordDateTime FROM Documents WHERE DocID = " & docid
         cmd.CommandText = sSql
-        recDate = DirectCast(cmd.ExecuteScalar, Date?)
+        Dim value As Object = cmd.ExecuteScalar
+        If Not IsDBNull(value) Then recDate = DirectCast(value, Date?)
         cmd.Dispose()
         If recDate.HasValue Then
             Return recDate
@@ -1190,7 +1192,7 @@ Public Module GlobalMethods
                 ' SQL Server datetime columns cannot hold dates before 1/1/1753, so earlier values
                 ' are either logged or rejected here rather than failing at insert time.
                 If result < DateValue("1/1/1753") Then
-                    If Not IsNothing(defaultDate) Then result = Date.ParseExact(defaultDate, format, CultureInfo.InvariantCulture)
+                    If Not IsNothing(defaultDate) Then result = defaultDate
                     Dim ex As New ArgumentException("Pre 1/1/1753 Date Value: " & fieldName & " is before 1/1/1753, setting to " & defaultDate, "sourceText")
                     If logMessage And Not logs Is Nothing And Not logTemplate Is Nothing Then
                         logs.Add(ConversionLogWriter.CreateLogEntry(logTemplate, "Pre 1/1/1753 Date Value", ex, sourceText, defaultDate, EventType.Invalid_Entry))
@@ -1225,7 +1227,7 @@ Public Module GlobalMethods
             result = Date.ParseExact(sourceText, format, CultureInfo.InvariantCulture)
             If Not IsNothing(result) Then
                 If result < DateValue("1/1/1753") Then
-                    If Not IsNothing(defaultDate) Then result = Date.ParseExact(defaultDate, format, CultureInfo.InvariantCulture)
+                    If Not IsNothing(defaultDate) Then result = defaultDate
                     Dim ex As New ArgumentException("Pre 1/1/1753 Date Value: " & fieldName & " is before 1/1/1753, setting to " & defaultDate, "sourceText")
                     If logMessage And Not logEntries Is Nothing Then
                         logEntries.LogError(DocNumber, "Pre 1/1/1753 Date Value", EventType.Invalid_Entry, ex)
@@ -1499,9 +1501,9 @@ Public Module GlobalMethods
 
     Public Sub InsertIntsrument(instrument As Instrument)
         Try
-            ' Failures are discarded without a log entry; InsertInstrument logs them instead.
             DataController.Instruments.StoreInstrument(instrument)
         Catch ex As Exception
+            WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred writing instrument record", ConversionSections.Instruments.ToString, "Exception")
         End Try
 
     End Sub
@@ -1585,8 +1587,9 @@ Public Module GlobalMethods
         Dim cmd As New SqlCommand()
         cmd.Connection = con
         Dim sSql As String
-        sSql = "UPDATE ReceiptItems SET ChargeTotal = " & a & ", Instrumentid = " & i & " WHERE DocID = " & d & " AND ReceiptID = " & r
+        sSql = "UPDATE ReceiptItems SET ChargeTotal = @amount, Instrumentid = " & i & " WHERE DocID = " & d & " AND ReceiptID = " & r
         cmd.CommandText = sSql
+        cmd.Parameters.AddWithValue("@amount", a)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
     End Sub
@@ -1595,13 +1598,15 @@ Public Module GlobalMethods
         Dim cmd As New SqlCommand()
         cmd.Connection = con
         Dim sSql As String
-        sSql = "UPDATE Transactions SET Amount = " & a & " WHERE DocumentID = " & d & " AND ReceiptID = " & r & " AND PaymentType = 'Cash'"
+        sSql = "UPDATE Transactions SET Amount = @amount WHERE DocumentID = " & d & " AND ReceiptID = " & r & " AND PaymentType = 'Cash'"
         cmd.CommandText = sSql
+        cmd.Parameters.AddWithValue("@amount", a)
         cmd.ExecuteNonQuery()
         ' Keeps the same pairing InsertFees creates: Cash holds the amount and Charge holds its
         ' negative.
-        sSql = "UPDATE Transactions SET Amount = " & a * -1 & " WHERE DocumentID = " & d & " AND ReceiptID = " & r & " AND PaymentType = 'Charge'"
+        sSql = "UPDATE Transactions SET Amount = @amount WHERE DocumentID = " & d & " AND ReceiptID = " & r & " AND PaymentType = 'Charge'"
         cmd.CommandText = sSql
+        cmd.Parameters("@amount").Value = a * -1
         cmd.ExecuteNonQuery()
 
         cmd.Dispose()
@@ -1782,9 +1787,9 @@ ParseTime:
         WriteConversionLog(0, String.Empty, String.Empty, k.ToString, String.Empty, String.Empty, temp, ConversionSections.Documents.ToString, EventType.Record_Balancing.ToString.Replace("_", " "))
         cdt = String.Empty
         temp = "First Recorded document date and time"
-        ' In SQL Server, ascending order puts NULL first, so this returns NULL when any document
-        ' lacks a RecordDateTime. The Titles report filters with IS NOT NULL for that reason.
-        sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime"
+        ' In SQL Server, ascending order puts NULL first, so documents that lack a RecordDateTime
+        ' are left out, as the Titles report does.
+        sSql = "SELECT TOP 1 RecordDateTime FROM Documents WHERE RecordDateTime IS NOT NULL ORDER BY RecordDateTime"
         cmd.CommandText = sSql
         cdt = cmd.ExecuteScalar & ""
         If Not String.IsNullOrEmpty(cdt) Then
@@ -2666,7 +2671,7 @@ go:
             d = dt.Substring(3, 2)
         End If
 
-        ' Times are read as HMM, HHMM, or five characters with a colon, so both "9:30" and "10:30"
+        ' Times are read as HMM, HHMM, or H:MM and HH:MM with a colon, so both "9:30" and "10:30"
         ' work. Anything else becomes 12:00:00. With an "A" suffix that default turns into
         ' 12:00:00 AM.
         If tm.Length = 3 Then
@@ -2674,12 +2679,12 @@ go:
             h = tm.Substring(0, 1)
             min = tm.Substring(1, 2)
             sec = "00"
-        ElseIf tm.Length = 4 Then
+        ElseIf tm.Length = 4 AndAlso Not tm.Contains(":") Then
             'HHMM
             h = tm.Substring(0, 2)
             min = tm.Substring(2, 2)
             sec = "00"
-        ElseIf tm.Length = 5 AndAlso tm.Contains(":") Then
+        ElseIf (tm.Length = 4 Or tm.Length = 5) AndAlso tm.Contains(":") Then
             'H:MM
             h = tm.Substring(0, tm.IndexOf(":"))
             min = tm.Substring(tm.IndexOf(":") + 1, tm.Length - (tm.IndexOf(":") + 1))

@@ -321,9 +321,7 @@ Public Class MarriageLicensesValidator
                                ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                             ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
         If Not IsNothing(sRecDate) Then
-            ' The logging flag is the literal True and the default is Nothing, whatever logMessage
-            ' and defaultDate hold.
-            dtRecordedDate = GlobalMethods.ParseDateTime(sRecDate, sDateFormat, "MarrRecDate", True, Nothing, logs, logTemplate)
+            dtRecordedDate = GlobalMethods.ParseDateTime(sRecDate, sDateFormat, "MarrRecDate", logMessage, If(defaultDate Is Nothing, Nothing, CType(defaultDate, Date?)), logs, logTemplate)
         End If
     End Sub
 
@@ -438,7 +436,7 @@ Public Class MarriageLicensesValidator
         marr.IssuedBy = iIssuedBy
         marr.IssuedByTitle = sIssuedByTitle
         marr.IssuedByCounty = sIssuedByCounty
-        marr.CeremonyType = sMarrigeType
+        marr.CeremonyType = sCeremonyType
         ' Integer flags become Booleans through <> 0, so both 1 and -1 map to True.
         marr.AreApplicantsRelated = iAreApplicantsRelated <> 0
         marr.MaritalStatus = sMaritalStatus

@@ -134,12 +134,13 @@ Public Class MarriagePartiesValidator
 
     Public Sub setPOB(ByVal sPOB As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         ' This overload takes a Boolean as its second argument, and the other takes a
-        ' SqlConnection. The value set here goes to POBText with a 10-character limit, not to POB.
+        ' SqlConnection. The value set here goes to POBText with a 10-character limit, not to POB;
+        ' Validate copies both.
         If Not String.IsNullOrEmpty(sPOB) Then POBText = ValidatorUtilities.checkStringForLengthError(sPOB, "POBText", 10, logMessage, logs, logTemplate)
     End Sub
 
     Public Sub setPOB(ByVal sPOB As String, ByVal con As SqlConnection, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.POB = CInt(GlobalMethods.GetStateAbbrev(con, Cleaner.cleanText(sPOB, logs, logTemplate)))
+        Me.POB = GlobalMethods.GetStateID(con, Cleaner.cleanText(sPOB, logs, logTemplate))
     End Sub
 
     Public Sub setDOB(ByVal dDOB As DateTime)
@@ -148,10 +149,9 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setDOB(ByVal sDOB As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        ' Unlike setDateEnded, this overload assigns the parse result directly and skips the
-        ' MinValue guard. Whatever ParseDateTime returns replaces DOB, even after the DateTime
-        ' overload has already set it.
-        Me.DOB = GlobalMethods.ParseDateTime(sDOB, sDateFormat, "DOB", logMessage, Nothing, logs, logTemplate)
+        ' Routing through the DateTime overload means a MinValue parse result cannot overwrite an
+        ' earlier DOB.
+        Me.setDOB(GlobalMethods.ParseDateTime(sDOB, sDateFormat, "DOB", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setMarriageCount(ByVal iMarriageCount As Integer)
@@ -259,7 +259,6 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setHasFelonyConviction(ByVal bHasFelonyConviction As Boolean)
-        If Not bHasFelonyConviction Then Throw New ArgumentNullException
         Me.HasFelonyConviction = bHasFelonyConviction
     End Sub
 
@@ -457,9 +456,10 @@ Public Class MarriagePartiesValidator
         MarriageParty.City = Me.City
         MarriageParty.State = Me.State
         MarriageParty.Zip = Me.Zip
-        ' Only POB is copied here. POBText, set by the Boolean overload of setPOB, does not reach
-        ' MarriageParty.
+        ' POB holds the state ID set through the connection overload of setPOB, POBText the text
+        ' set through the Boolean overload.
         MarriageParty.POB = Me.POB
+        MarriageParty.POBText = Me.POBText
         MarriageParty.DOB = Me.DOB
         ' MarrigeCount is the property name on MarriageParty, spelled as it stands.
         MarriageParty.MarrigeCount = Me.MarriageCount

@@ -5,7 +5,8 @@ Public Class ValidatorUtilities
     ''' </summary>
     Public Shared Function checkStringForLengthError(ByVal value As String, ByVal fieldName As String, ByVal fieldLimit As Integer,
                                                      ByVal logMessage As Boolean, ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), ByVal logTemplate As ConversionStorage.Domain.ConversionLog) As String
-        Dim retValue = Cleaner.cleanText(value, logs, logTemplate)
+        value = Cleaner.cleanText(value, logs, logTemplate)
+        Dim retValue = value
         If (value.Length > fieldLimit) Then
             ' If logMessage is False, or either logs or logTemplate is Nothing, an over-long value
             ' throws instead of being cut.

@@ -43,12 +43,8 @@ Partial Module modMain
         drIN = cmdSrc.ExecuteReader()
         While drIN.Read()
             icount = icount + 1
-            ' The counter resets on every thousandth row, so the first block names files 0001 to
-            ' 0999 and each later block 0001 to 1000. For example, row 1000 gets 0001 and row 1999
-            ' gets 1000.
-            If icount Mod 1000 = 0 Then
-                imagesCount = 0
-            End If
+            ' Each row gets the next file number, so no two rows share a file name: row 1000 gets
+            ' 1000 and row 10000 gets 10000.
             imagesCount = imagesCount + 1
             ProcessBookVault(drIN, conDest, cmdDest, icount, rowcountIN, imagesCount, logs)
         End While
@@ -274,11 +270,7 @@ Partial Module modMain
         drIN = cmdSrc.ExecuteReader()
         While drIN.Read()
             icount = icount + 1
-            ' This uses the same file numbering as the Book Vault loop: 0001 to 0999 first, then
-            ' blocks of 0001 to 1000.
-            If icount Mod 1000 = 0 Then
-                imagesCount = 0
-            End If
+            ' This uses the same file numbering as the Book Vault loop: one number per row.
             imagesCount = imagesCount + 1
             ProcessHistoricalIndex(drIN, conDest, cmdDest, icount, rowcountIN, imagesCount, logs)
         End While

@@ -219,6 +219,7 @@ Partial Module modMain
             ''end process
             Dim oImage As Bitmap = Bitmap.FromFile((imageSrc & srcFolder & "\" & sf).Replace("\"c, Path.DirectorySeparatorChar))
             Dim iDimCount As Integer = oImage.GetFrameCount(FrameDimension.Page)
+            oImage.Dispose()
             ' A multi-page TIFF is split into one file per frame, numbered on from docPages, and
             ' each frame gets its own image row.
             If iDimCount > 1 Then

@@ -495,6 +495,10 @@ Partial Module modMain
                 End If
             End If
         Loop
+        dr.Close()
+
+        cmdGetData.Dispose()
+        cmdSel.Dispose()
     End Sub
 #Region "Marriage License Conversion"
     Sub ConvertMarriageLicenses(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
@@ -637,8 +641,8 @@ Partial Module modMain
 
             UpdateStatus("Converting Marriage License" & docToLegVal.DocNumber, count, total, False)
 
-            ' InsertDocRecord logs its own failure and returns 0 rather than throwing, so the
-            ' license and parties below still run with doc id 0.
+            ' InsertDocRecord logs its own failure and returns 0 rather than throwing; with doc id 0
+            ' the license and parties below are not stored.
             iDocID = InsertDocRecord(conDest, docToLegVal)
             If iDocID > 0 Then
                 DataController.DocumentInstruments.StoreDocumentInstrument(documentsValidator.ValidateDocInstrument(iDocID))
@@ -655,6 +659,7 @@ Partial Module modMain
                 DataController.ConversionLogProvider.StoreConversionLogs(logs)
                 logs.Clear()
             End If
+            If iDocID = 0 Then Return Nothing
 
             marriageLicenseValidatorMain = ProcessMainMarriageValidator(marriageLicenseValidator, dr, iDocID, conDest, logtmpl, logs)
 
@@ -682,7 +687,7 @@ Partial Module modMain
             logtmpl.Exception = ex.Message
             logtmpl.InnerException = String.Empty
             logtmpl.Comment = "Exception occurred writing marriage license record"
-            logtmpl.ConversionSection = ConversionSections.Parties.ToString
+            logtmpl.ConversionSection = ConversionSections.Marriage.ToString
             logtmpl.Type = EventType.Exception.ToString()
 
             logs.Add(logtmpl)

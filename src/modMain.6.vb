@@ -281,7 +281,7 @@ Partial Module modMain
 
         ' The ordering matters. The offset in nextPage only accumulates correctly when rows for
         ' one book arrive together and in page order.
-        strSQL = "SELECT DocNumber, Pages, Book, [Page], Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID ORDER BY Documents.DocID, Book, [Page]"
+        strSQL = "SELECT DocNumber, Pages, Book, [Page], Documents.DocID FROM Documents INNER JOIN DocInstruments ON Documents.DocID = DocInstruments.DocID ORDER BY Book, [Page], Documents.DocID"
 
         cmdSrc.CommandText = strSQL
         daImages.SelectCommand = cmdSrc
@@ -315,6 +315,7 @@ Partial Module modMain
             ' document's first page.
             nextPage += pages
         End While
+        drImages.Close()
 
         cmdSrc.Dispose()
         cmdDest.Dispose()
@@ -573,8 +574,8 @@ Partial Module modMain
             pages = Val(cmdDest.ExecuteScalar & "")
 
             ' Only documents with a positive Pages value get their images processed; a null Pages
-            ' reads as 0.
-            If pages > 0 Then
+            ' reads as 0. A document that the first pass gave images is not taken again.
+            If pages > 0 AndAlso GetDocPages(conDest, docID) = 0 Then
                 ProcessImagesFromFile(drImages, conDest, cmdDest, strSrcRoot, strImageFileName, path, fileAction, numImagesProcessed, numImages, logs, docID, 1, 0)
             End If
 

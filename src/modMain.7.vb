@@ -10,8 +10,7 @@ Partial Module modMain
         Dim cLog As New ConversionStorage.Domain.ConversionLog
         Dim img As New ConversionStorage.Domain.Image
 
-        ' Any exception from the lookups or the file work ends this document with nothing written
-        ' to the log.
+        ' Any exception from the lookups or the file work ends this document and is logged.
         Try
 
             Dim RecDate As Date
@@ -92,7 +91,7 @@ Partial Module modMain
             SetAndMoveImages(img, srcPath & imgFile, destPath & yrPath, conDest, cpymv)
 
         Catch ex As Exception
-
+            WriteConversionLog(cLog.DocID, cLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred converting images", ConversionSections.Images.ToString, EventType.Exception.ToString)
         End Try
 
     End Sub
@@ -182,8 +181,8 @@ Partial Module modMain
                             firstImgValidator.setDocID(DocID)
                             ' Page 1 is read from the first four characters of imgFile plus
                             ' ".TIF", e.g. "0003B.tif" gives "0003.TIF". An imgFile shorter than
-                            ' four characters throws here, and the document ends in the Catch with
-                            ' nothing copied.
+                            ' four characters throws here, and the document ends in the Catch, which
+                            ' logs it, with nothing copied.
                             imageFileName = imgFile.Substring(0, 4) & ".TIF"
 
                             ' No extension is added to the stored name: document "A123" and i = 2
@@ -244,6 +243,7 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
+            WriteConversionLog(cLog.DocID, cLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred converting images", ConversionSections.Images.ToString, EventType.Exception.ToString)
         End Try
 
     End Sub
@@ -343,6 +343,7 @@ Partial Module modMain
             SetAndMoveImages(img, sbPath & "\" & fileName, destPath & yrPath, conDest, cpymv)
 
         Catch ex As Exception
+            WriteConversionLog(cLog.DocID, cLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred converting images", ConversionSections.Images.ToString, EventType.Exception.ToString)
         End Try
 
     End Sub
@@ -452,6 +453,7 @@ Partial Module modMain
 
 
         Catch ex As Exception
+            WriteConversionLog(cLog.DocID, cLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred converting images", ConversionSections.Images.ToString, EventType.Exception.ToString)
         End Try
 
     End Sub

@@ -616,7 +616,7 @@ Partial Module modMain
             'Review storage project should be used for preprocessing data so conversion can be legally defended and easily cleared.
             ConversionStorage.DataController.Subdivisions.StoreSubdivision(s)
         Catch ex As Exception
-            WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), "Exception occurred writing subdivision", ConversionSections.Customers.ToString(), EventType.Exception.ToString())
+            WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), "Exception occurred writing subdivision", ConversionSections.Subdivisions.ToString(), EventType.Exception.ToString())
             Exit Sub
         End Try
     End Sub

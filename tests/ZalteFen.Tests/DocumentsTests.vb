@@ -95,5 +95,7 @@ Public Class DocumentsTests
         Assert.Equal(15.5D, v.Validate(logs).Paid.Value)
         Assert.Equal(New Date(2001, 4, 9, 10, 0, 0), v.Validate(logs).RecordDateTime)
         Assert.Empty(logs)
+        v.setDocumentDate("13/45/2001", DATE_FORMAT, True, logs, template)
+        Assert.Equal("Invalid Date", logs.Single().Comment)
     End Sub
 End Class

@@ -21,6 +21,18 @@ Public Class ImagesTests
                                File.ReadAllText(Path.Combine(resources, "Images", CStr(r(2)).Replace("\", "/"), CStr(r(3))))).ToArray()
     End Function
 
+    ''' <summary>Puts a file where the named folder under resource_path\Images would go, so that it cannot be made.</summary>
+    Private Shared Sub Blocked(db As TestDb, ParamArray folders() As String)
+        Dim blocker = Path.Combine({db.Resources, "Images"}.Concat(folders).ToArray())
+        Directory.CreateDirectory(Path.GetDirectoryName(blocker))
+        File.WriteAllText(blocker, "")
+    End Sub
+
+    ''' <summary>The log entries of the image jobs as "DocNumber|Comment".</summary>
+    Private Shared Function Logged(db As TestDb) As String()
+        Return db.Rows("SELECT DocNumber, Comment FROM ConversionLog ORDER BY ConversionLogID").Select(Function(r) $"{r(0)}|{r(1)}").ToArray()
+    End Function
+
     Private Shared Function DataFileLines(folder As String) As String()
         Return File.ReadAllLines(Path.Combine(folder, "KPImages.txt")).OrderBy(Function(l) l).ToArray()
     End Function
@@ -84,12 +96,12 @@ Public Class ImagesTests
     End Sub
 
     <Fact>
-    Public Sub SecondPassTakesAFourDigitFileAsItsDocumentsFirstPage()
+    Public Sub SecondPassLeavesTheDocumentsOfTheFirstPassAlone()
         Dim db As New TestDb
         db.RunFile("images.sql")
-        Dim folder = ImageFolder(db, TestDb.Window.radCopy)
-        ' A list made with Related checked also holds the four-digit files; the second pass takes those
-        ' again, each as its document's first page, so each third page keeps its own file.
+        Dim folder = ImageFolder(db, TestDb.Window.radCopySkip)
+        ' A list made with Related checked also holds the four-digit files; the first pass takes them,
+        ' so the second pass copies nothing again and each third page keeps its own file.
         File.WriteAllLines(Path.Combine(folder, "KPImages.txt"), {"0031, B12, 0031.TIF", "0031A, B12, 0031A.TIF", "0031B, B12, 0031B.TIF", "0035, B12, 0035.TIF", "0035A, B12, 0035A.TIF"})
         TestDb.Window.btnImagesFromFile.PerformClick()
         Assert.Equal("Images from file: finished", TestDb.Log())
@@ -106,11 +118,14 @@ Public Class ImagesTests
         Dim program = AppDomain.CreateDomain("ZalteFen", Nothing, AppDomain.CurrentDomain.SetupInformation)
         Try
             program.DoCallBack(AddressOf ImagesButtonInAFreshProgram)
-            ' The B12 documents' numbered files (0001.tif to 0005.tif) are missing: no rows.
-            Assert.Equal({"Images: finished",
+            ' The B12 documents' numbered files (0001.tif to 0005.tif) are missing: no rows. 2011-40, of B12
+            ' but stored after the V1 documents, is numbered on after 2011-31 and 2011-35; 2011-31's folder
+            ' cannot be made, which is logged.
+            Assert.Equal({"Images: finished", "2011-31|Exception occurred converting images",
                           "1999-1 1 Recording\1999\Jun\01\1999-1-0001.tif: V1/0001.tif",
                           "1999-1 2 Recording\1999\Jun\01\1999-1-0002.tif: V1/0002.tif",
-                          "1999-2 1 Recording\1999\Jun\02\1999-2-0001.tif: V1/0003.tif"}, program.GetData("result"))
+                          "1999-2 1 Recording\1999\Jun\02\1999-2-0001.tif: V1/0003.tif",
+                          "2011-40 1 Recording\2011\Mar\09\2011-40-0001.tif: B12/0006.tif"}, program.GetData("result"))
         Finally
             AppDomain.Unload(program)
         End Try
@@ -119,9 +134,12 @@ Public Class ImagesTests
     Private Shared Sub ImagesButtonInAFreshProgram()
         Dim db As New TestDb
         db.RunFile("images.sql")
-        ImageFolder(db, TestDb.Window.radCopy)
+        db.Execute("INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, Pages) SELECT '2011-40', DeptID, '2011-03-09', 1 FROM Departments WHERE DeptName = 'Recording'")
+        db.Execute("INSERT INTO DocInstruments (DocID, Book, Page) SELECT DocID, 'B12', '0040' FROM Documents WHERE DocNumber = '2011-40'")
+        File.WriteAllText(Path.Combine(ImageFolder(db, TestDb.Window.radCopy), "B12", "0006.tif"), "B12/0006.tif")
+        Blocked(db, "Recording", "2011", "Mar", "07")
         TestDb.Window.btnImages.PerformClick()
-        AppDomain.CurrentDomain.SetData("result", {TestDb.Log()}.Concat(Landed(db.Rows(ImagesSql), db.Resources)).ToArray())
+        AppDomain.CurrentDomain.SetData("result", {TestDb.Log()}.Concat(Logged(db)).Concat(Landed(db.Rows(ImagesSql), db.Resources)).ToArray())
     End Sub
 
     <Fact>
@@ -140,6 +158,26 @@ Public Class ImagesTests
         TestDb.Window.btnImagesFromFile.PerformClick()
         Assert.Equal("B12/0031.TIF", File.ReadAllText(existing))
         Assert.Equal(5, db.Scalar("SELECT COUNT(*) FROM Images"))
+    End Sub
+
+    <Fact>
+    Public Sub ImageJobsLogADocumentWhoseImagesCannotBeStored()
+        Dim db As New TestDb
+        db.RunFile("images.sql")
+        ImageFolder(db, TestDb.Window.radCopy)
+        ' A document without a record date has no date folder for its images.
+        db.Execute("UPDATE Documents SET RecordDateTime = NULL WHERE DocNumber = '2011-35'")
+        Using con = db.Connect()
+            Assert.Null(GetRecordDate(con, CInt(db.Scalar("SELECT DocID FROM Documents WHERE DocNumber = '2011-35'"))))
+        End Using
+        Blocked(db, "Recording", "2011", "Mar", "07")
+        Blocked(db, "Military Discharge")
+        TestDb.Window.btnImagesFromFile.PerformClick()
+        TestDb.Window.btnMilitaryDischarges.PerformClick()
+        Assert.Equal({"2011-31|Exception occurred converting images", "2011-31|Exception occurred converting images", "2011-35|Exception occurred converting images",
+                      "DIS10007|Exception occurred converting images", "DIS10007|Exception occurred converting images",
+                      "DIS10008|Exception occurred converting images"}, Logged(db))
+        Assert.Equal(0, db.Scalar("SELECT COUNT(*) FROM Images"))
     End Sub
 
     <Fact>

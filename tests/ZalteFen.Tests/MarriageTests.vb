@@ -14,11 +14,12 @@ Public Class MarriageTests
         Assert.Equal({"1001|Marriage|5/4/2020 10:30:00 AM", "1002|Marriage|6/1/2021 12:00:00 AM"},
                      db.Rows("SELECT DocNumber, DeptName, RecordDateTime FROM Documents d JOIN Departments p ON p.DeptID = d.DepartmentID ORDER BY DocNumber").
                          Select(Function(r) r(0) & "|" & r(1) & "|" & CDate(r(2)).ToString(DATE_FORMAT_TIME)).ToArray())
-        Dim lic = db.Rows("SELECT l.LicenseID, l.DocID, d.DocID, l.RecordedDate, l.ApplicationDate, l.MarriageDate, u.UserName, l.CeremonyState, l.RecordedDocID, l.RecordedBy " &
+        Dim lic = db.Rows("SELECT l.LicenseID, l.DocID, d.DocID, l.RecordedDate, l.ApplicationDate, l.MarriageDate, u.UserName, l.CeremonyState, l.RecordedDocID, l.RecordedBy, l.CeremonyType " &
                           "FROM MarriageLicenses l JOIN Documents d ON d.DocNumber = l.LicenseNumber JOIN Users u ON u.UserID = l.IssuedBy WHERE l.LicenseNumber = '1001'").Single()
         Assert.Equal({lic(1), lic(1), 2}, {lic(2), lic(8), lic(9)})
         Assert.Equal({New Date(2020, 5, 4, 10, 30, 0), New Date(2020, 4, 20), New Date(2020, 5, 2)}, {CDate(lic(3)), CDate(lic(4)), CDate(lic(5))})
-        Assert.Equal({"ADMIN", "1"}, {CStr(lic(6)), CStr(lic(7))})
+        Assert.Equal({"ADMIN", "1", "Religious"}, {CStr(lic(6)), CStr(lic(7)), CStr(lic(10))})
+        Assert.Equal({"2|Dallas", "1|Tulsa"}, db.Rows("SELECT Type, POBText FROM MarriageParties WHERE LicenseID = @p0 ORDER BY PartyID", lic(0)).Select(Function(r) r(0) & "|" & r(1)).ToArray())
         Assert.Equal(2, CInt(db.Scalar("SELECT COUNT(*) FROM MarriageLicenses")))
         Assert.Equal({"1001|ML|M12|34|V3", "1002|ML|M13|2|"},
                      db.Rows("SELECT d.DocNumber, i.Code, di.Book, di.Page, di.VolCert FROM DocInstruments di JOIN Documents d ON d.DocID = di.DocID " &
@@ -44,6 +45,30 @@ Public Class MarriageTests
         Assert.Equal({"|Exception occurred writing marriage license record", "2002|Exception occurred writing marriage license record"},
                      db.Rows("SELECT DocNumber, Comment FROM ConversionLog ORDER BY ConversionLogID").Select(Function(r) r(0) & "|" & r(1)).ToArray())
         Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM Documents")))
+    End Sub
+
+    <Fact>
+    Public Sub LicenseWhoseDocumentIsNotStoredIsNotStoredEither()
+        Dim db As New TestDb
+        db.Execute("DROP TABLE Documents")
+        Assert.Equal("Marriage licenses: finished", Run(db, Path.Combine(TestDb.Data, "text")))
+        Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM MarriageLicenses")))
+        Assert.Equal(0, CInt(db.Scalar("SELECT COUNT(*) FROM MarriageParties")))
+        Assert.Equal({"1001|Exception occurred writing document record", "1002|Exception occurred writing document record"},
+                     db.Rows("SELECT DocNumber, Comment FROM ConversionLog ORDER BY ConversionLogID").Select(Function(r) r(0) & "|" & r(1)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PartyWithoutFelonyKeepsTheStateOfBirthItIsGiven()
+        Dim db As New TestDb
+        Dim v As New MarriagePartiesValidator
+        v.setLicenseID(1)
+        v.setHasFelonyConviction(False)
+        Using con = db.Connect()
+            v.setPOB("Texas", con, New List(Of ConversionLog), Nothing)
+        End Using
+        Assert.False(v.Validate().HasFelonyConviction)
+        Assert.Equal(CInt(db.Scalar("SELECT StateID FROM States WHERE Name = 'Texas'")), v.Validate().POB)
     End Sub
 
     <Fact>

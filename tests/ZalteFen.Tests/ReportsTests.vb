@@ -67,11 +67,11 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
-    Public Sub BalancingReportLeavesOutWhatADocumentWithoutDateOrPaddedNumberLacks()
+    Public Sub BalancingReportLeavesOutADocumentWithoutDateOrPaddedNumber()
         db.Execute("INSERT INTO Documents (DocNumber, DepartmentID) VALUES ('1003', 1)")
         Click(TestDb.Window.btnBalancingReport, "OK")
         Dim lines = Report("BalancingReport.txt")
-        Assert.DoesNotContain(lines, Function(l) l.StartsWith("First Recorded"))
+        Assert.Contains("First Recorded document date and time: 3/4/2019 9:15:00 AM", lines)
         Assert.Contains("Last Recorded document date and time:  8/7/2020 4:45:00 PM", lines)
         Assert.Contains("           1", lines)
         Assert.Equal(2, db.Scalar("SELECT COUNT(*) FROM ConvReviewMissingDocsDB"))

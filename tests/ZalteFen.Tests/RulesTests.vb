@@ -23,6 +23,8 @@ Public Class RulesTests
         Assert.Equal(50, logs.Single().NewValue.Length)
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() ValidatorUtilities.checkStringForLengthError(value, "Notes", 50, False, logs, template))
         Assert.Equal("short", ValidatorUtilities.checkStringForLengthError("short", "Notes", 50, False, logs, template))
+        ' The limit applies to the cleaned value, which is what comes back.
+        Assert.Equal(New String("x"c, 50), ValidatorUtilities.checkStringForLengthError(New String("x"c, 50) & vbCrLf, "Notes", 50, False, logs, template))
     End Sub
 
     <Fact>
@@ -45,6 +47,7 @@ Public Class RulesTests
         Dim ex = Assert.Throws(Of ArgumentException)(Function() ParseDateTime("13/45/2001", DATE_FORMAT, "RecordDate"))
         Assert.Contains("RecordDate", ex.Message)
         Assert.Null(ParseDateTime("  ", DATE_FORMAT, "RecordDate"))
+        Assert.Equal(New Date(1999, 3, 7, 9, 30, 0), FormatDateTimeFromString("19990307", "9:30", "A"))
     End Sub
 
     <Fact>

@@ -5,9 +5,9 @@
 Public Class VaultIndexTests
     Private ReadOnly db As New TestDb
     Private ReadOnly images As String = db.CopyImages("Vault Deeds", "Vault Plats", "Index Grantor", "Index Grantee")
+    Private ReadOnly source As String = TestDb.Source("source/vault.sql")
 
     Public Sub New()
-        TestDb.Source("source/vault.sql")
         TestDb.Window.radCopy.Checked = True
     End Sub
 
@@ -38,6 +38,20 @@ Public Class VaultIndexTests
                       "3|Historical Index\Index Grantor\1910-1919|0003.tif|1", "5|Historical Index\Index Grantee\1900-1909|0004.tif|1"},
                      db.Rows("SELECT HistoricalIndexListingID, RelativePath, FileName, PageNumber FROM HistoricalIndexImages ORDER BY FileName").Select(Function(r) String.Join("|", r)).ToArray())
         Assert.Equal("Index Grantor/1910-1919/p1", File.ReadAllText(Resource("Historical Index", "Index Grantor", "1910-1919", "0003.tif")))
+    End Sub
+
+    ' Row 1000 gets file 1000.tif, not the 0001.tif of row 1 in the same folder.
+    <Fact>
+    Public Sub BookVaultGivesEveryRowAFileOfItsOwn()
+        Dim rows = Enumerable.Repeat("INSERT INTO tblBookVault (ImagePath, FileName, PageNumber) VALUES ('Vault Deeds\Book 1', 'missing.tif', 3)", 995).
+            Concat({"INSERT INTO tblBookVault (ImagePath, FileName, PageNumber) VALUES ('Vault Deeds\Book 1', 'page2.tif', 3)"})
+        Using con As New SqlConnection(SQLCLIENT_CONSTR.Replace("[server]", "localhost").Replace("[database]", source)), cmd As New SqlCommand(String.Join(vbLf, rows), con)
+            con.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        TestDb.Window.btnBookVault.PerformClick()
+        Assert.Equal("Vault Deeds/Book 1/page1", File.ReadAllText(Resource("Book Vault", "Vault Deeds", "Book 1", "0001.tif")))
+        Assert.Equal("Vault Deeds/Book 1/page2", File.ReadAllText(Resource("Book Vault", "Vault Deeds", "Book 1", "1000.tif")))
     End Sub
 
     ' The image copy never overwrites: a file already at the destination stays, and the page is still recorded.

@@ -156,7 +156,7 @@ Public Class DocumentsValidator
     ''' <param name="sDateFormat">The format for the date.</param>
     Public Sub setValidationDate(ByVal sValDate As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         If Not String.IsNullOrEmpty(sValDate) Then
-            dtValidatedDate = GlobalMethods.ParseDateTime(CType(DateValue(sValDate), String), sDateFormat, "ValidatedDate", logMessage, Nothing, logs, logTemplate)
+            dtValidatedDate = GlobalMethods.ParseDateTime(sValDate, sDateFormat, "ValidatedDate", logMessage, Nothing, logs, logTemplate)
         End If
     End Sub
 
@@ -249,7 +249,7 @@ Public Class DocumentsValidator
     Public Sub setDateReturned(ByVal DateReturned As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
 
         If Not String.IsNullOrEmpty(DateReturned) Then
-            dtDateReturned = GlobalMethods.ParseDateTime(CType(DateValue(DateReturned), String), sDateFormat, "DateReturned", logMessage, Nothing, logs, logTemplate)
+            dtDateReturned = GlobalMethods.ParseDateTime(DateReturned, sDateFormat, "DateReturned", logMessage, Nothing, logs, logTemplate)
         End If
 
     End Sub
@@ -498,7 +498,7 @@ Public Class DocumentsValidator
 
     Public Sub setExpirationDate(ByVal expDate As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         If Not String.IsNullOrEmpty(expDate) Then
-            Me.dtExpirationDate = GlobalMethods.ParseDateTime(CType(DateValue(expDate), String), sDateFormat, "ExpirationDate", logMessage, Nothing, logs, logTemplate)
+            Me.dtExpirationDate = GlobalMethods.ParseDateTime(expDate, sDateFormat, "ExpirationDate", logMessage, Nothing, logs, logTemplate)
         End If
     End Sub
 

@@ -806,7 +806,7 @@ Public Module GlobalMethods
     End Function
 
     ''' <summary>
-    ''' A missing document row gives Nothing.
+    ''' A missing document row or a NULL record date gives Nothing.
     ''' </summary>
     Public Function GetRecordDate(ByVal con As SqlConnection, ByVal docid As Integer) As Date?
         Dim cmd As New SqlCommand()

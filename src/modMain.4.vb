@@ -544,8 +544,8 @@ Partial Module modMain
 
     ''' <summary>
     ''' Order matters here: the document is stored first so its id can stamp the logs and the
-    ''' license, then the license, then the parties. The result is Nothing if processing fails
-    ''' before the license is stored.
+    ''' license, then the license, then the parties. The result is Nothing if the document is not
+    ''' stored or processing fails before the license is stored.
     ''' </summary>
     Function ProcessMarriageLicense(ByVal dr As OdbcDataReader, ByVal conDest As SqlConnection, ByVal count As Integer, ByVal total As Integer, ByVal logs As List(Of Domain.ConversionLog)) As String
         Dim marriageLicenseValidator As New MarriageLicensesValidator()

@@ -423,7 +423,8 @@ Partial Module modMain
 
     ''' <summary>
     ''' Reads the list file through ODBC in two passes: first every row matched on the first four
-    ''' characters of Page, then only rows whose Page is exactly four characters.
+    ''' characters of Page, then only rows whose Page is exactly four characters, for documents the
+    ''' first pass gave no images.
     ''' </summary>
     Public Sub ConvertImagesFromFile(conText As Odbc.OdbcConnection, conDest As SqlConnection)
         Dim cmdSrc As New Odbc.OdbcCommand

@@ -6,7 +6,7 @@ Public Class ValidatorUtilities
     Public Shared Function checkStringForLengthError(ByVal value As String, ByVal fieldName As String, ByVal fieldLimit As Integer,
                                                      ByVal logMessage As Boolean, ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), ByVal logTemplate As ConversionStorage.Domain.ConversionLog) As String
         value = Cleaner.cleanText(value, logs, logTemplate)
-        Dim retValue = value
+        Dim retValue As String
         If (value.Length > fieldLimit) Then
             ' If logMessage is False, or either logs or logTemplate is Nothing, an over-long value
             ' throws instead of being cut.

@@ -65,13 +65,13 @@ Partial Module modMain
         'BOOK VAULT
         Dim bvValidator As New BookVaultValidator
         Dim bvListings As List(Of String)
-        Dim bookFolderID, folderCount, currentFolderID, parentID As Integer
-        Dim strImageDestination, strImageSource, strDocName, strPageNum, strRelativePath, strFileName, strSQL, strFileNumberTo, strFileNumberFrom As String
-        Dim strFileNumberDisplay, strAttribute, strAppend, strPath, strParent, strChild As String
+        Dim bookFolderID, folderCount, parentID As Integer
+        Dim strImageDestination, strImageSource, strDocName, strRelativePath, strFileName, strSQL, strFileNumberTo, strFileNumberFrom As String
+        Dim strFileNumberDisplay, strAttribute, strAppend, strPath, strChild As String
         Dim imagesValidator As BookVaultImageValidator
-        Dim lastID, pageNum As Integer
+        Dim pageNum As Integer
         Dim output As GlobalMethods.CopyOrMoveImage
-        Dim parentListing, folderList, childFolders, subfolders As ConversionStorage.Domain.BookVaultListing
+        Dim parentListing, subfolders As ConversionStorage.Domain.BookVaultListing
         Dim bookImageListings As BookVaultImage
 
         strFileNumberDisplay = String.Empty
@@ -287,13 +287,13 @@ Partial Module modMain
         'HISTORICAL INDEX
         Dim histValidator As New HistoricalIndexListingValidator
         Dim histListings As List(Of String)
-        Dim histFolderID, folderCount, currentFolderID, parentID As Integer
-        Dim strImageDestination, strImageSource, strDocName, strPageNum, strRelativePath, strFileName, strSQL, strFileNumberTo, strFileNumberFrom As String
-        Dim strFileNumberDisplay, strAttribute, strAppend, strPath, strParent, strChild As String
+        Dim histFolderID, folderCount, parentID As Integer
+        Dim strImageDestination, strImageSource, strDocName, strRelativePath, strFileName, strSQL, strFileNumberTo, strFileNumberFrom As String
+        Dim strFileNumberDisplay, strAttribute, strAppend, strPath, strChild As String
         Dim imagesValidator As HistoricalIndexImageValidator
-        Dim lastID, pageNum As Integer
+        Dim pageNum As Integer
         Dim output As GlobalMethods.CopyOrMoveImage
-        Dim parentListing, folderList, childFolders, subfolders As HistoricalIndexListing
+        Dim parentListing, subfolders As HistoricalIndexListing
         Dim indexListings As HistoricalIndexImage
 
         strFileNumberDisplay = String.Empty
@@ -450,7 +450,6 @@ Partial Module modMain
         Dim daIN As New OdbcDataAdapter
         Dim drIN As OdbcDataReader
         Dim dtIN As New DataTable
-        Dim rowcountIN As Integer
         Dim strSQL As String
         Dim logs As New List(Of ConversionLog)
 
@@ -489,7 +488,6 @@ Partial Module modMain
         Dim daIN As New OdbcDataAdapter
         Dim drIN As OdbcDataReader
         Dim dtIN As New DataTable
-        Dim rowcountIN As Integer
         Dim strSQL As String
         Dim logs As New List(Of ConversionLog)
 
@@ -527,7 +525,6 @@ Partial Module modMain
         Dim daIN As New OdbcDataAdapter
         Dim drIN As OdbcDataReader
         Dim dtIN As New DataTable
-        Dim rowcountIN As Integer
         Dim strSQL As String
         Dim logs As New List(Of ConversionLog)
 
@@ -590,7 +587,6 @@ Partial Module modMain
         Dim k As Integer
         Dim attachmentList() As String
         Dim returnValue, docNumber As String
-        Dim dtValue As Date
         Dim output As ConversionStorage.Domain.BirthAndDeath
         Dim outputLegal As Document
         Dim outputInstrument As DocumentInstrument

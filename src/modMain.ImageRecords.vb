@@ -15,11 +15,7 @@ Partial Module modMain
 
             Dim RecDate As Date
             Dim fileName As String
-            Dim recordDate As DateTime
             Dim yrPath As String
-            Dim mnthPath As String
-            Dim dayPath As String
-            Dim relativePath As String
             Dim imageFileName As String
             Dim docName As String
             Dim sFolder As String
@@ -111,11 +107,7 @@ Partial Module modMain
 
             Dim RecDate As Date
             Dim fileName As String
-            Dim recordDate As DateTime
             Dim yrPath As String
-            Dim mnthPath As String
-            Dim dayPath As String
-            Dim relativePath As String
             Dim imageFileName As String
             Dim docNAme As String
             Dim sFolder As String
@@ -123,7 +115,6 @@ Partial Module modMain
             Dim DeptID As Integer
             Dim mstrBookFolder As String = String.Empty
             Dim i As Integer
-            Dim intDataRecord As Integer
             Dim serverImgPath As String = String.Empty
 
 
@@ -265,21 +256,15 @@ Partial Module modMain
 
             Dim RecDate As Date
             Dim fileName As String
-            Dim recordDate As DateTime
             Dim yrPath As String
-            Dim mnthPath As String
-            Dim dayPath As String
-            Dim relativePath As String
             Dim imageFileName As String
             Dim docNAme As String
             Dim pageStr As String
             Dim sFolder As String
             Dim DocID As Integer
             Dim DeptID As Integer
-            Dim PageCount As Integer
             Dim srcFileVal As Integer = 0
             Dim sbPath As String
-            Dim imgfiles() As String
             Dim mstrBookFolder As String
 
 
@@ -360,21 +345,13 @@ Partial Module modMain
         Try
 
             Dim RecDate As Date
-            Dim fileName As String
-            Dim recordDate As DateTime
             Dim yrPath As String
-            Dim mnthPath As String
-            Dim dayPath As String
-            Dim relativePath As String
-            Dim imageFileName As String
             Dim docNAme As String
             Dim sFolder As String
             Dim DocID As Integer
             Dim DeptID As Integer
             Dim PageCount As Integer
-            Dim srcFileVal As Integer
             Dim sbPath As String
-            Dim imgfiles() As String
             Dim mstrImageFileName As String
 
 

@@ -551,44 +551,10 @@ Partial Module modMain
         Dim marriageLicenseValidator As New MarriageLicensesValidator()
         Dim iDocID As Integer = 0
         Dim docNumToLog As String = String.Empty
-        Dim recordedDateColumnName As String
         Dim marriageLicenseID As Int32?
-        Dim iInstrID As Integer
         Dim documentsValidator As DocumentsValidator
-        Dim docID As Integer
         Dim docNum As String
         Dim recordedDate As String
-        Dim recordedByColumnName As String
-        Dim recordedTitleColumnName As String
-        Dim applicationDateColumnName As String
-        Dim licenseDateColumnName As String
-        Dim ceremonyPerformedByColumnName As String
-        Dim ceremonyTypeColumnName As String
-        Dim ceremonyCountyColumnName As String
-        Dim ceremonyCityColumnName As String
-        Dim ceremonyStateColumnName As String
-        Dim issuedDateColumnName As String
-        Dim issuedByColumnName As String
-        Dim issueByCountyColumnName As String
-        Dim issuedByTitleColumnName As String
-        Dim marriageTypeColumnName As String
-        Dim marriageLocationColumnName As String
-        Dim resStreetColumnName As String
-        Dim resCityColumnName As String
-        Dim resStateColumnName As String
-        Dim resZipColumnName As String
-        Dim mailToStreetColumnName As String
-        Dim mailToCityColumnName As String
-        Dim mailToStateColumnName As String
-        Dim mailToZipColumnName As String
-        Dim returnedDateColumnName As String
-        Dim returnedByColumnName As String
-        Dim returnedByTitleColumnName As String
-        Dim maritalStatusColumnName As String
-        Dim fiveDayWaiverColumnName As String
-        Dim hadCouncelingColumnName As String
-        Dim areAppRelColumnName As String
-        Dim howAppRelColumnName As String
         Dim docToLegVal As Domain.Document
         Dim marriageLicenseValidatorMain As MarriageLicensesValidator
         Dim DocTypeString As String

@@ -2654,8 +2654,6 @@ go:
         Dim sec As String = String.Empty
         Dim s As String = String.Empty
         Dim dateOut As Date = Nothing
-        Dim md As Date = Nothing
-        Dim tt As Date = Nothing
         Dim sDate As String = String.Empty
 
         ' Dates are read as YYYYMMDD, or as MM/DD/YYYY when ten characters long. Anything else

@@ -22,9 +22,8 @@ Partial Module modMain
         Dim dtIN As New DataTable
         Dim rowcountIN As Integer
         Dim strSQL As String
-        Dim imagesCount, file As Integer
+        Dim imagesCount As Integer
         Dim logs As New List(Of ConversionLog)
-        file = 0
         imagesCount = 0
 
         cmdSrc.Connection = conSrc
@@ -251,9 +250,8 @@ Partial Module modMain
         Dim dtIN As New DataTable
         Dim rowcountIN As Integer
         Dim strSQL As String
-        Dim imagesCount, file As Integer
+        Dim imagesCount As Integer
         Dim logs As New List(Of ConversionLog)
-        file = 0
         imagesCount = 0
 
         cmdSrc.Connection = conSrc

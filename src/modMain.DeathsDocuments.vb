@@ -159,7 +159,6 @@ Partial Module modMain
         Dim recDate As Date
         Dim deptId As Integer
         Dim docInstName As String
-        Dim images As List(Of Image)
 
         ' Appending String.Empty turns a Nothing text value into "".
         Dim imageSrc As String = frmMain.txtSrcImages.Text & String.Empty
@@ -192,7 +191,6 @@ Partial Module modMain
 
         sql = "SELECT DepartmentID FROM Documents WHERE DocID = " & doc
         cmd.CommandText = sql
-        images = New List(Of Image)()
         ' Appending "" and using Val turns a missing or null DepartmentID into 0.
         deptId = Val(cmd.ExecuteScalar() & "")
         docInstName = GetDeptName(con, deptId)
@@ -307,11 +305,8 @@ SkipPage:
         daTextData.SelectCommand = cmdText
         daTextData.Fill(dsDocumentData)
 
-        Dim count As Integer
         textReader = cmdText.ExecuteReader()
-        count = 0
         While textReader.Read()
-            count = count + 1
             oldCode = ""
             newCode = ""
 

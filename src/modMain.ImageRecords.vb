@@ -14,7 +14,6 @@ Partial Module modMain
         Try
 
             Dim RecDate As Date
-            Dim fileName As String
             Dim yrPath As String
             Dim imageFileName As String
             Dim docName As String
@@ -22,15 +21,12 @@ Partial Module modMain
             Dim DocID As Integer
             Dim DeptID As Integer
             Dim docPageCount As Integer
-            Dim srcFileVal As Integer = 0
-            Dim mstrImageFileName As String = String.Empty
 
 
 
             DocID = 0
             DocID = doc
             docName = dr.Item("Book")
-            fileName = String.Empty
 
             sSQL = "SELECT DocNumber FROM Documents WHERE DocID = " & DocID
             cmdDest.CommandText = sSQL
@@ -101,7 +97,6 @@ Partial Module modMain
 
         Dim sSQL As String = String.Empty
         Dim cLog As New ConversionStorage.Domain.ConversionLog
-        Dim imgs As New List(Of ConversionStorage.Domain.Image)
 
         Try
 
@@ -250,7 +245,6 @@ Partial Module modMain
     Public Sub ProcessImages(ByVal dr As Odbc.OdbcDataReader, ByVal conDest As SqlClient.SqlConnection, ByVal cmdDest As SqlClient.SqlCommand, ByVal srcPath As String, ByVal destPath As String, ByVal cpymv As GlobalMethods.CopyOrMoveImage, ByVal currentCount As Integer, ByVal totalCount As Integer, ByVal logs As List(Of ConversionStorage.Domain.ConversionLog), ByVal fileCount As Integer, ByVal doc As Integer, ByVal page As Integer)
         Dim sSQL As String = String.Empty
         Dim cLog As New ConversionStorage.Domain.ConversionLog
-        Dim imgs As New List(Of ConversionStorage.Domain.Image)
 
         Try
 
@@ -263,7 +257,6 @@ Partial Module modMain
             Dim sFolder As String
             Dim DocID As Integer
             Dim DeptID As Integer
-            Dim srcFileVal As Integer = 0
             Dim sbPath As String
             Dim mstrBookFolder As String
 
@@ -340,7 +333,6 @@ Partial Module modMain
     Public Sub ProcessImages(ByVal dr As OleDb.OleDbDataReader, ByVal conDest As SqlClient.SqlConnection, ByVal cmdDest As SqlClient.SqlCommand, ByVal srcPath As String, ByVal destPath As String, ByVal cpymv As GlobalMethods.CopyOrMoveImage, ByVal currentCount As Integer, ByVal totalCount As Integer, ByVal logs As List(Of ConversionStorage.Domain.ConversionLog), ByVal fileCount As Integer)
         Dim sSQL As String = String.Empty
         Dim cLog As New ConversionStorage.Domain.ConversionLog
-        Dim imgs As New List(Of ConversionStorage.Domain.Image)
 
         Try
 
@@ -350,7 +342,6 @@ Partial Module modMain
             Dim sFolder As String
             Dim DocID As Integer
             Dim DeptID As Integer
-            Dim PageCount As Integer
             Dim sbPath As String
             Dim mstrImageFileName As String
 
@@ -375,16 +366,13 @@ Partial Module modMain
 
             yrPath = sFolder & "\" & Format(RecDate, "yyyy\\MMM\\dd")
 
-            PageCount = 0
             Dim HowManyPages As Integer = Val(dr.Item("Pages") & "")
             Dim pageStr As String
-            Dim firstFileToDo As Integer = 0
 
             pageStr = String.Empty
 
             pageStr = GetDataField(dr, "Page")
 
-            PageCount = Val(pageStr & "")
 
             For a As Integer = 1 To HowManyPages
 
@@ -439,15 +427,11 @@ Partial Module modMain
     ''' Follows the same steps as SetAndMoveImages.
     ''' </summary>
     Public Sub SetAndMoveImagesMIL(ByVal img As ConversionStorage.Domain.Image, ByVal src As String, ByVal dest As String, ByVal con As SqlClient.SqlConnection, ByVal cpymv As GlobalMethods.CopyOrMoveImage)
-        Dim mstrImageFileName As String
         Dim DocID As Integer
-        Dim mstrRelativePath As String
         Dim pageNumber As Integer
         Dim mstrFileName As String
 
-        mstrImageFileName = img.FileName
         DocID = img.DocID
-        mstrRelativePath = img.RelativePath
         pageNumber = img.PageNumber
         mstrFileName = img.FileName
 
@@ -497,15 +481,11 @@ Partial Module modMain
     ''' missing source leaves the new folder in place and stores no row.
     ''' </summary>
     Public Sub SetAndMoveImages(ByVal img As ConversionStorage.Domain.Image, ByVal src As String, ByVal dest As String, ByVal con As SqlClient.SqlConnection, ByVal cpymv As GlobalMethods.CopyOrMoveImage)
-        Dim mstrImageFileName As String
         Dim DocID As Integer
-        Dim mstrRelativePath As String
         Dim pageNumber As Integer
         Dim mstrFileName As String
 
-        mstrImageFileName = img.FileName
         DocID = img.DocID
-        mstrRelativePath = img.RelativePath
         pageNumber = img.PageNumber
         mstrFileName = img.FileName
 
@@ -565,7 +545,6 @@ Partial Module modMain
     Public Sub SetAndMoveImages(ByVal images As List(Of ConversionStorage.Domain.Image), ByVal srcFileVal As Integer, ByVal src As String, ByVal dest As String, ByVal con As SqlClient.SqlConnection, ByVal cpymv As GlobalMethods.CopyOrMoveImage)
         Dim mstrImageFileName As String
         Dim DocID As Integer
-        Dim mstrRelativePath As String
         Dim pageNumber As Integer
         Dim mstrFileName As String
 
@@ -580,7 +559,6 @@ Partial Module modMain
             mstrImageFileName = srcFileVal.ToString.PadLeft(8, "0") & ".tif"
 
             DocID = img.DocID
-            mstrRelativePath = img.RelativePath
             pageNumber = img.PageNumber
             mstrFileName = img.FileName
 

@@ -343,7 +343,6 @@ Partial Module modMain
         Dim strSrcRoot As String = frmMain.txtSrcImages.Text
         Dim strFolder As String = String.Empty
         Dim strFolderRelated As String = String.Empty
-        Dim strRelatedImages As String = String.Empty
         Dim strPathSoFar As String = String.Empty
 
         ' FileMode.Create overwrites any earlier list. The file sits inside the scanned root but
@@ -499,7 +498,6 @@ Partial Module modMain
             strPage = drImages.Item("Page")
             ' Get 4 digit page
             Dim strTIF = strPage.Substring(0, 4)
-            Dim strTif2 = strTIF & ".TIF"
             strImageFileName = drImages.Item("ImageFileName")
 
             ' Find the corresponding document

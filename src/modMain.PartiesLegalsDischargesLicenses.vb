@@ -29,17 +29,13 @@ Partial Module modMain
     ''' </summary>
     Sub ConvertParties(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
         Dim cmdGetData As New OleDbCommand
-        Dim cmdSelectParty As New SqlCommand
         Dim sql As String
         Dim count As Integer
-        Dim adp As New OleDbDataAdapter
-        Dim dt As New DataTable
         Dim logs As New List(Of Domain.ConversionLog)
         Dim dr As OleDbDataReader
         Dim totalCount As Integer
 
         cmdGetData.Connection = conSrc
-        cmdSelectParty.Connection = conDest
 
         sql = "SELECT COUNT(*) FROM dbo.Object where A5 IN('Grantor','Issued Against','Debtor') AND A6 <> ''"
 
@@ -91,7 +87,6 @@ Partial Module modMain
 
         cmdGetData.Dispose()
 
-        cmdSelectParty.Dispose()
     End Sub
 
     Sub ProcessParties(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection, ByVal typ As PartiesValidator.PartyType, ByVal currentCount As Integer, ByVal totalCount As Integer, ByVal type As Integer, ByVal logs As List(Of Domain.ConversionLog))
@@ -114,8 +109,6 @@ Partial Module modMain
                 log.DocNumber = sDocNumber
             End If
 
-            Dim old As String = String.Empty
-            Dim nyu As String = String.Empty
 
             'set party name
             party.setPartyName(GetDataField(dr, "PartyName"), True, logs, log)
@@ -229,7 +222,6 @@ Partial Module modMain
     ''' </summary>
     Sub ConvertLegals(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
         Dim cmdGetData As New OleDbCommand
-        Dim cmdSelectParty As New SqlCommand
         Dim sql As String
         Dim count As Integer
         Dim adp As New OleDbDataAdapter
@@ -240,7 +232,6 @@ Partial Module modMain
         count = 0
 
         cmdGetData.Connection = conSrc
-        cmdSelectParty.Connection = conDest
 
         sql = "SELECT DISTINCT A9 AS DocNumber, D1 AS Notes, C8 AS Section, C9 AS Township, C10 AS Range, C1 AS TR, Key2 AS Subdivision, A2 AS Block, A3 AS Lot FROM dbo.Object WHERE Typ = 13 Order by A9"
         cmdGetData.CommandText = sql
@@ -263,7 +254,6 @@ Partial Module modMain
 
         cmdGetData.Dispose()
 
-        cmdSelectParty.Dispose()
     End Sub
 
     Sub ProcessLegalRecords(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection, ByVal currentCount As Integer, ByVal totalCount As Integer)
@@ -377,8 +367,6 @@ Partial Module modMain
         Dim docId As Integer
         Dim instrTypeId As Integer
         Dim logs As New List(Of Domain.ConversionLog)
-        Dim sIndirectBlock As String = String.Empty
-        Dim sIndirectLot As String = String.Empty
         Dim iDepartmentID As Integer
 
         cmdGetData.Connection = conSrc
@@ -503,7 +491,6 @@ Partial Module modMain
 #Region "Marriage License Conversion"
     Sub ConvertMarriageLicenses(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
         Dim cmdGetData As New OdbcCommand
-        Dim cmdSelectParty As New SqlCommand
         Dim sql As String
         Dim count As Integer
         Dim adp As New OdbcDataAdapter
@@ -513,7 +500,6 @@ Partial Module modMain
         Dim logs As New List(Of Domain.ConversionLog)
 
         cmdGetData.Connection = conSrc
-        cmdSelectParty.Connection = conDest
 
         sql = "SELECT * FROM " & marriageLicensesTable
         cmdGetData.CommandText = sql
@@ -539,7 +525,6 @@ Partial Module modMain
 
         cmdGetData.Dispose()
 
-        cmdSelectParty.Dispose()
     End Sub
 
     ''' <summary>
@@ -557,7 +542,6 @@ Partial Module modMain
         Dim recordedDate As String
         Dim docToLegVal As Domain.Document
         Dim marriageLicenseValidatorMain As MarriageLicensesValidator
-        Dim DocTypeString As String
         Dim iDepartmentID As Integer
 
         Dim logtmpl As New Domain.ConversionLog With {.ConversionSection = ConversionSections.Marriage.ToString}
@@ -584,9 +568,6 @@ Partial Module modMain
             ' The license and the document get the same recorded date. Both fall back to
             ' DEFAULT_DATE.
             documentsValidator.setRecordingDateTime(recordedDate, DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, logtmpl)
-
-            'set instrument type
-            DocTypeString = "Marriage"
 
             'set department
             iDepartmentID = GetDepartmentID(conDest, "Marriage")

@@ -425,7 +425,6 @@ Partial Module modMain
         Dim rdrSrc As OdbcDataReader
         Dim tblSrc As New DataTable
         Dim sSQL As String
-        Dim iRows As Integer
 
         ' setup source and destination command objects
         cmdSrc.Connection = conSrc
@@ -441,8 +440,6 @@ Partial Module modMain
         ' Fill runs the query once and loads every row into tblSrc. ExecuteReader below runs the
         ' query a second time, so the rows actually processed come from that second run.
         adpSrc.Fill(tblSrc)
-
-        iRows = tblSrc.Rows.Count
 
         ' PrecessInstruments gets the live reader and must only read the current row. Calling Read
         ' or Close on it there would skip rows or end this loop early.

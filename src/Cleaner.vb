@@ -10,7 +10,6 @@ Public Class Cleaner
     ' Use this function to clean text of bad control characters etc
     '
     Public Shared Function cleanText(ByVal sourceText As String, ByVal logs As List(Of ConversionLog), ByVal errorMessageTemplate As ConversionLog) As String
-        Dim cleanerReverseMessage As String
         Dim cleanedText As String = String.Empty
 
         ' A null source yields an empty string, so callers always get a string back.
@@ -18,14 +17,13 @@ Public Class Cleaner
             Return cleanedText
         End If
 
-        cleanerReverseMessage = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
+        cleanedText = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
 
         ' Only a change in the text produces a log entry, which carries both the replaced text and
         ' the original as a Data_Correction.
-        If Not (cleanerReverseMessage.Equals(sourceText)) Then
-            logs.Add(ConversionLogWriter.CreateLogEntry(errorMessageTemplate, "Replaced the control characters", Nothing, cleanerReverseMessage, sourceText, GlobalMethods.EventType.Data_Correction))
+        If Not (cleanedText.Equals(sourceText)) Then
+            logs.Add(ConversionLogWriter.CreateLogEntry(errorMessageTemplate, "Replaced the control characters", Nothing, cleanedText, sourceText, GlobalMethods.EventType.Data_Correction))
         End If
-        cleanedText = cleanerReverseMessage
 
         Return cleanedText
 
@@ -34,7 +32,6 @@ Public Class Cleaner
     ' Clean the text and output the errors to our log writer
     '
     Public Shared Function cleanText(ByVal sourceText As String, ByVal logEntries As ConversionLogWriter, ByVal DocNumber As String) As String
-        Dim cleanerReverseMessage As String
         Dim cleanedText As String = String.Empty
 
         ' Same null rule as the overload above, which returns an empty string.
@@ -42,13 +39,12 @@ Public Class Cleaner
             Return cleanedText
         End If
 
-        cleanerReverseMessage = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
+        cleanedText = System.Text.RegularExpressions.Regex.Replace(sourceText, "\p{C}+", "")
         ' This overload logs against the document number as Invalid_Entry and does not record the
         ' text itself.
-        If Not (cleanerReverseMessage.Equals(sourceText)) Then
+        If Not (cleanedText.Equals(sourceText)) Then
             logEntries.LogError(DocNumber, "Replaced the control characters", GlobalMethods.EventType.Invalid_Entry)
         End If
-        cleanedText = cleanerReverseMessage
         Return cleanedText
 
     End Function

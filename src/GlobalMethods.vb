@@ -2728,8 +2728,8 @@ go:
             formattedDate = tempDate
         Else
             Dim tmpDate As String = d
-            Dim year1 As String = Right$(tmpDate, 2)
-            tmpDate = tmpDate.Substring(0, tmpDate.Length - year1.Length)
+            Dim day1 As String = Right$(tmpDate, 2)
+            tmpDate = tmpDate.Substring(0, tmpDate.Length - day1.Length)
             Dim month1 As String = Right$(tmpDate, 2)
             tmpDate = tmpDate.Substring(0, tmpDate.Length - month1.Length)
             If tmpDate.Length = 2 Then
@@ -2738,10 +2738,10 @@ go:
                 y = "20" & Right$(tmpDate, 2)
             End If
 
-            If year1 = "00" Then
+            If day1 = "00" Then
                 formattedDate = month1 & "-" & y
             Else
-                formattedDate = Val(month1 & "").ToString & "/" & Val(year1 & "").ToString & "/" & y
+                formattedDate = Val(month1 & "").ToString & "/" & Val(day1 & "").ToString & "/" & y
             End If
 
         End If

@@ -582,11 +582,11 @@ Partial Module modMain
         Dim docValidator As New DocumentsValidator
         Dim bdValidator As New BirthAndDeathValidator
         Dim docID As Integer = 0
-        Dim k As Integer
+        Dim departmentId As Integer
         Dim attachmentList() As String
         Dim returnValue, docNumber As String
         Dim output As ConversionStorage.Domain.BirthAndDeath
-        Dim outputLegal As Document
+        Dim currentDoc As Document
         Dim outputInstrument As DocumentInstrument
         Dim keyRecord As ConversionKey
         Dim tmpLog As New ConversionLog
@@ -594,11 +594,11 @@ Partial Module modMain
         tmpLog.DocNumber = "Unknown"
         tmpLog.ConversionSection = GlobalMethods.ConversionSections.Birth.ToString
 
-        k = 0
+        departmentId = 0
         Try
             ' The department ID is looked up again for every row.
-            k = GlobalMethods.GetDepartmentID(conDest, "Birth")
-            docValidator.setDepartmentID(k)
+            departmentId = GlobalMethods.GetDepartmentID(conDest, "Birth")
+            docValidator.setDepartmentID(departmentId)
             returnValue = GlobalMethods.GetDataField(dr, birthKeyField)
             ' docNumber keeps the uncleaned value, so the image folder below uses the raw number
             ' while the key record and logs use the cleaned one.
@@ -624,13 +624,13 @@ Partial Module modMain
             docValidator.setPage(GlobalMethods.GetDataField(dr, birthPageField), logs, tmpLog)
             docValidator.setVolume(GlobalMethods.GetDataField(dr, birthVolCertField), logs, tmpLog)
 
-            outputLegal = docValidator.Validate(logs)
-            GlobalMethods.UpdateStatus("Converting Birth Cerificates " & outputLegal.DocNumber, currentCount, totalCount, False)
+            currentDoc = docValidator.Validate(logs)
+            GlobalMethods.UpdateStatus("Converting Birth Cerificates " & currentDoc.DocNumber, currentCount, totalCount, False)
 
             ' The key record, instrument and event log are written only when the insert affects at
             ' least one row. Otherwise docID stays 0, and the logs, birth record and images below
             ' are stored against 0.
-            If InsertDocRecord(conDest, outputLegal) > 0 Then
+            If InsertDocRecord(conDest, currentDoc) > 0 Then
                 ' The new document ID must be read before the key record and instrument are built,
                 ' because both reference it.
                 docID = GlobalMethods.GetNewRecordID(conDest, "Documents")

@@ -38,15 +38,15 @@ Partial Module modMain
         Try
             Dim departmentId As Integer = GetDepartmentID(conDest, "Death")
             docValidator.setDepartmentID(departmentId)
-            Dim vol As String = GetDataField(dr, deathKeyField)
+            Dim docNumber As String = GetDataField(dr, deathKeyField)
             ' The image folder uses the raw doc number, read before cleaning.
-            relativeImage = vol
+            relativeImage = docNumber
 
             ' The log shows the raw doc number; until this point, any failure is logged as
             ' "Unknown".
-            currentLog.DocNumber = vol
-            vol = Cleaner.cleanText(vol, logs, currentLog)
-            docValidator.setDocNumber(vol)
+            currentLog.DocNumber = docNumber
+            docNumber = Cleaner.cleanText(docNumber, logs, currentLog)
+            docValidator.setDocNumber(docNumber)
             docValidator.setRecordingDateTime(GetDataField(dr, deathDateEnteredField), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, currentLog)
             docValidator.setFileNumber(GetDataField(dr, deathCertNumField), logs, currentLog)
 
@@ -158,18 +158,18 @@ Partial Module modMain
         Dim copyOrMove As CopyOrMoveImage
         Dim recDate As Date
         Dim deptId As Integer
-        Dim docInstName As String
+        Dim deptName As String
 
         ' Appending String.Empty turns a Nothing text value into "".
         Dim imageSrc As String = frmMain.txtSrcImages.Text & String.Empty
-        Dim hasTrailingBackSlash As Integer
+        Dim needsTrailingBackSlash As Integer
         ' Here 1 means a backslash still has to be added; an empty path stays empty.
         If String.IsNullOrEmpty(imageSrc) Or imageSrc.EndsWith("\") Then
-            hasTrailingBackSlash = 0
+            needsTrailingBackSlash = 0
         Else
-            hasTrailingBackSlash = 1
+            needsTrailingBackSlash = 1
         End If
-        If hasTrailingBackSlash Then
+        If needsTrailingBackSlash Then
             imageSrc = imageSrc & "\"
         End If
         ' If neither Move nor CopySkip is selected, images are copied and existing files are
@@ -186,18 +186,18 @@ Partial Module modMain
         Dim sql As String = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
         cmd.CommandText = sql
         ' Images end up under the destination's resource_path option plus "\Images\".
-        Dim srcImage As String = cmd.ExecuteScalar() & "\Images\"
+        Dim imageDest As String = cmd.ExecuteScalar() & "\Images\"
 
 
         sql = "SELECT DepartmentID FROM Documents WHERE DocID = " & doc
         cmd.CommandText = sql
         ' Appending "" and using Val turns a missing or null DepartmentID into 0.
         deptId = Val(cmd.ExecuteScalar() & "")
-        docInstName = GetDeptName(con, deptId)
+        deptName = GetDeptName(con, deptId)
         recDate = GetRecordDate(con, doc)
         ' The literal backslashes in the format nest the images by date; for example, 5 Mar 1998
         ' gives "1998\Mar\05" under the department name.
-        Dim relativeImageDest = docInstName & "\" & Format(recDate, "yyyy\\MMM\\dd")
+        Dim relativeImageDest = deptName & "\" & Format(recDate, "yyyy\\MMM\\dd")
 
         For Each sf As String In srcFile
             ' The page count is read again for each source file so that new page numbers continue
@@ -240,7 +240,7 @@ Partial Module modMain
                     If File.Exists(sSource & pageNoFinal) Then
                         ' Split page files are always moved, whatever copy or move mode the form
                         ' has selected.
-                        SetAndMoveImages(pageImage, sSource & pageNoFinal, srcImage & relativeImageDest, con, CopyOrMoveImage.Move)
+                        SetAndMoveImages(pageImage, sSource & pageNoFinal, imageDest & relativeImageDest, con, CopyOrMoveImage.Move)
                     End If
 
 
@@ -258,7 +258,7 @@ Partial Module modMain
                 imageValidator.setRelativePath(relativeImageDest)
                 Dim pageImage = New Image()
                 pageImage = imageValidator.Validate()
-                SetAndMoveImages(pageImage, sSource & sf, srcImage & relativeImageDest, con, copyOrMove)
+                SetAndMoveImages(pageImage, sSource & sf, imageDest & relativeImageDest, con, copyOrMove)
 
 
             End If
@@ -470,13 +470,11 @@ SkipPage:
             ' record is skipped and logged by the Catch below with an empty instrument id.
             instrumentId = instMap(describer)
 
-            Dim replace As Boolean = False
-
             '' Instrument 
             describer = GetDataField(dr, "InstType")
             ' From here on describer holds the raw InstType, not the cleaned value, and that raw
             ' value is what later log entries report.
-            docValidator.setInstrumentCode(conDest, instrumentId, replace, logs, currentLog)
+            docValidator.setInstrumentCode(conDest, instrumentId, False, logs, currentLog)
 
             '' Set Book and Page And Volume
 
@@ -589,11 +587,11 @@ SkipPage:
             ' D1 becomes the notes of a single legal entry with sort order 1, linked to
             ' documentId.
             If Not IsDBNull(dr("D1")) Then
-                Dim legalId = GetDataField(dr, "D1")
-                If Not String.IsNullOrEmpty(legalId) Then
+                Dim legalNotes = GetDataField(dr, "D1")
+                If Not String.IsNullOrEmpty(legalNotes) Then
                     Dim legalRecord As New Legal()
                     legalRecord.DocID = documentId
-                    legalRecord.Notes = legalId
+                    legalRecord.Notes = legalNotes
                     legalRecord.LegalSort = 1
                     legals.StoreLegal(legalRecord)
                 End If

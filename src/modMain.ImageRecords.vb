@@ -178,13 +178,12 @@ Partial Module modMain
                             firstImgValidator.setPageNumber(i)
                             firstImgValidator.setRelativePath(yrPath)
 
-                            Dim firstDataField As New ConversionStorage.Domain.Image
-                            firstDataField = firstImgValidator.Validate
+                            Dim firstImage As ConversionStorage.Domain.Image = firstImgValidator.Validate
                             Call GlobalMethods.UpdateStatus("Converting images for doc " & docNAme, currentCount, totalCount, False)
 
                             serverImgPath = srcPath & mstrBookFolder
 
-                            SetAndMoveImages(firstDataField, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
+                            SetAndMoveImages(firstImage, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
                         Else
 
                             Dim secondImgValidator As New ImagesValidator
@@ -196,12 +195,11 @@ Partial Module modMain
                             secondImgValidator.setPageNumber(i)
                             secondImgValidator.setRelativePath(yrPath)
 
-                            Dim secondDataField As New ConversionStorage.Domain.Image
-                            secondDataField = secondImgValidator.Validate
+                            Dim secondImage As ConversionStorage.Domain.Image = secondImgValidator.Validate
                             Call GlobalMethods.UpdateStatus("Converting images for doc " & docNAme, currentCount, totalCount, False)
                             serverImgPath = srcPath & mstrBookFolder
 
-                            SetAndMoveImages(secondDataField, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
+                            SetAndMoveImages(secondImage, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
                         End If
 
 
@@ -215,11 +213,10 @@ Partial Module modMain
                     firstImgValidator.setPageNumber(page)
                     firstImgValidator.setRelativePath(yrPath)
 
-                    Dim firstDataField As New ConversionStorage.Domain.Image
-                    firstDataField = firstImgValidator.Validate
+                    Dim firstImage As ConversionStorage.Domain.Image = firstImgValidator.Validate
                     Call GlobalMethods.UpdateStatus("Converting images for doc " & docNAme, currentCount, totalCount, False)
                     serverImgPath = srcPath & mstrBookFolder
-                    SetAndMoveImages(firstDataField, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
+                    SetAndMoveImages(firstImage, serverImgPath & "\" & imageFileName, destPath & yrPath, conDest, cpymv)
                 End If
 
             Else
@@ -288,14 +285,14 @@ Partial Module modMain
             yrPath = sFolder & "\" & Format(RecDate, "yyyy\\MMM\\dd")
 
 
-            Dim dataField As New ImagesValidator
-            dataField.setDocID(DocID)
+            Dim imageValidator As New ImagesValidator
+            imageValidator.setDocID(DocID)
             imageFileName = docNAme & "-" & page.ToString.PadLeft(4, "0")
-            dataField.setFileName(imageFileName)
-            dataField.setPageNumber(page)
-            dataField.setRelativePath(yrPath)
+            imageValidator.setFileName(imageFileName)
+            imageValidator.setPageNumber(page)
+            imageValidator.setRelativePath(yrPath)
             Dim img As New ConversionStorage.Domain.Image
-            img = dataField.Validate
+            img = imageValidator.Validate
 
             mstrBookFolder = String.Empty
 
@@ -376,8 +373,8 @@ Partial Module modMain
 
             For a As Integer = 1 To HowManyPages
 
-                Dim dataField As New ImagesValidator
-                dataField.setDocID(DocID)
+                Dim imageValidator As New ImagesValidator
+                imageValidator.setDocID(DocID)
                 ' fileCount is passed by value, so numbering restarts from the caller's value on
                 ' every call. Starting at 7 with three pages reads 0008.tif, 0009.tif and 0010.tif
                 ' and stores them as A123-0001.tif through A123-0003.tif.
@@ -386,11 +383,11 @@ Partial Module modMain
                 If Not String.IsNullOrEmpty(pageStr) Then pageStr += ".tif"
 
                 mstrImageFileName = docNAme & "-" & a.ToString.PadLeft(4, "0") & ".tif"
-                dataField.setFileName(mstrImageFileName)
-                dataField.setPageNumber(a)
-                dataField.setRelativePath(yrPath)
+                imageValidator.setFileName(mstrImageFileName)
+                imageValidator.setPageNumber(a)
+                imageValidator.setRelativePath(yrPath)
                 Dim img As New ConversionStorage.Domain.Image
-                img = dataField.Validate
+                img = imageValidator.Validate
 
                 Dim mstrBookFolder As String = String.Empty
 

@@ -176,9 +176,7 @@ Partial Module modMain
             mother.setState(GetDataField(dr, ""), conDest, True, logs, conversionLog)
             mother.setZip(GetDataField(dr, ""), True, logs, conversionLog)
 
-            Dim momGif As New ConversionStorage.Domain.MarriagePartyParent
-            momGif = mother.Validate
-            mParents.Add(momGif)
+            mParents.Add(mother.Validate)
 
             Dim father As New MarriagePartyParentsValidator
             father.setPartyID(partyID)
@@ -197,9 +195,7 @@ Partial Module modMain
             father.setState(GetDataField(dr, ""), conDest, True, logs, conversionLog)
             father.setZip(GetDataField(dr, ""), True, logs, conversionLog)
 
-            Dim pop As New ConversionStorage.Domain.MarriagePartyParent
-            pop = father.Validate
-            mParents.Add(pop)
+            mParents.Add(father.Validate)
 
             ' One call stores both parents; nothing is written for either until both have
             ' validated.

@@ -357,7 +357,7 @@ Partial Module modMain
         Dim cmdGetData As New OdbcCommand
         Dim cmdSel As New SqlCommand
         Dim sql As String
-        Dim sSourceFolder As String
+        Dim sDestFolder As String
         Dim copyType As CopyOrMoveImage
         Dim count As Integer
         Dim adp As New OdbcDataAdapter
@@ -385,7 +385,7 @@ Partial Module modMain
         cmdSel.CommandText = sql
         ' The destination folder is the resource_path option followed by "\Images\". If the option
         ' row is absent, the scalar is Nothing and the folder is just "\Images\".
-        sSourceFolder = cmdSel.ExecuteScalar & "\Images\"
+        sDestFolder = cmdSel.ExecuteScalar & "\Images\"
 
 
         sql = "SELECT * FROM KPImages.txt WHERE Book LIKE 'DIS%' ORDER BY Page"
@@ -472,12 +472,12 @@ Partial Module modMain
                 ' book. A missing file leaves the document without an image.
                 If File.Exists(sPath & sImageFileName) Then
 
-                    ProcessMilitaryDischargeImages(dr, conDest, cmdSel, sPath, sImageFileName, sSourceFolder, copyType, count, totalCount, logs, docId, 1, 1)
+                    ProcessMilitaryDischargeImages(dr, conDest, cmdSel, sPath, sImageFileName, sDestFolder, copyType, count, totalCount, logs, docId, 1, 1)
                 End If
             Else
                 If File.Exists(sPath & sImageFileName) Then
 
-                    ProcessMilitaryDischargeImages(dr, conDest, cmdSel, sPath, sImageFileName, sSourceFolder, copyType, count, totalCount, logs, docId, 1, 1)
+                    ProcessMilitaryDischargeImages(dr, conDest, cmdSel, sPath, sImageFileName, sDestFolder, copyType, count, totalCount, logs, docId, 1, 1)
 
 
                 End If
@@ -540,7 +540,7 @@ Partial Module modMain
         Dim documentsValidator As DocumentsValidator
         Dim docNum As String
         Dim recordedDate As String
-        Dim docToLegVal As Domain.Document
+        Dim currentDoc As Domain.Document
         Dim marriageLicenseValidatorMain As MarriageLicensesValidator
         Dim iDepartmentID As Integer
 
@@ -584,13 +584,13 @@ Partial Module modMain
 
             documentsValidator.setVolume(GetDataField(dr, marriageDocVolField), logs, logtmpl)
 
-            docToLegVal = documentsValidator.Validate(logs)
+            currentDoc = documentsValidator.Validate(logs)
 
-            UpdateStatus("Converting Marriage License" & docToLegVal.DocNumber, count, total, False)
+            UpdateStatus("Converting Marriage License" & currentDoc.DocNumber, count, total, False)
 
             ' InsertDocRecord logs its own failure and returns 0 rather than throwing; with doc id 0
             ' the license and parties below are not stored.
-            iDocID = InsertDocRecord(conDest, docToLegVal)
+            iDocID = InsertDocRecord(conDest, currentDoc)
             If iDocID > 0 Then
                 DataController.DocumentInstruments.StoreDocumentInstrument(documentsValidator.ValidateDocInstrument(iDocID))
             End If

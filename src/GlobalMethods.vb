@@ -447,13 +447,13 @@ Public Module GlobalMethods
         cmd.Dispose()
     End Function
 
-    Public Function GetMarrigePartyID(ByVal con As SqlConnection, ByVal lic As Integer, ByVal type As Integer) As Integer
+    Public Function GetMarriagePartyID(ByVal con As SqlConnection, ByVal lic As Integer, ByVal type As Integer) As Integer
         Dim cmd As New SqlCommand()
         cmd.Connection = con
         Dim sSql As String
         sSql = "SELECT PartyID FROM MarriageParties WHERE LicenseId = " & lic & " AND Type = " & type
         cmd.CommandText = sSql
-        GetMarrigePartyID = Val(cmd.ExecuteScalar & "")
+        GetMarriagePartyID = Val(cmd.ExecuteScalar & "")
         cmd.Dispose()
     End Function
 
@@ -595,17 +595,17 @@ Public Module GlobalMethods
     ''' The exact name "MAR LIC" is tried first. If that fails, the first instrument whose name
     ''' starts with MARR is used, and 0 is returned when neither exists.
     ''' </summary>
-    Public Function GetMarrigeLicInstrument(ByVal con As SqlConnection) As Integer
+    Public Function GetMarriageLicInstrument(ByVal con As SqlConnection) As Integer
         Dim cmd As New SqlCommand()
         cmd.Connection = con
         Dim sSql As String
         sSql = "SELECT InstrumentID FROM Instruments WHERE Name = 'MAR LIC'"
         cmd.CommandText = sSql
-        GetMarrigeLicInstrument = Val(cmd.ExecuteScalar & "")
-        If GetMarrigeLicInstrument = 0 Then
+        GetMarriageLicInstrument = Val(cmd.ExecuteScalar & "")
+        If GetMarriageLicInstrument = 0 Then
             sSql = "SELECT InstrumentID FROM Instruments WHERE Name LIKE 'MARR%'"
             cmd.CommandText = sSql
-            GetMarrigeLicInstrument = Val(cmd.ExecuteScalar & String.Empty)
+            GetMarriageLicInstrument = Val(cmd.ExecuteScalar & String.Empty)
         End If
         cmd.Dispose()
     End Function

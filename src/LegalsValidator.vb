@@ -27,7 +27,7 @@ Public Class LegalsValidator
     Private sSection As String = String.Empty
     Private iSubdivisionID As Integer = 0
     Private sSurveyName As String = String.Empty
-    Private sTowhship As String = String.Empty
+    Private sTownship As String = String.Empty
 
     Public Sub setDocID(ByVal DocID As Integer)
         ' Zero is the unset value that Validate tests for, so it is rejected here along with
@@ -164,12 +164,12 @@ Public Class LegalsValidator
         End If
     End Sub
 
-    Public Sub setTwp(ByVal Towhship As String, _
+    Public Sub setTwp(ByVal Township As String, _
                 ByVal logMessage As Boolean, _
                  ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                 ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
-        If Not String.IsNullOrEmpty(Towhship) Then
-            sTowhship = ValidatorUtilities.checkStringForLengthError(Towhship, "Legal Towhship", 7, logMessage, logs, logTemplate)
+        If Not String.IsNullOrEmpty(Township) Then
+            sTownship = ValidatorUtilities.checkStringForLengthError(Township, "Legal Towhship", 7, logMessage, logs, logTemplate)
         End If
     End Sub
 
@@ -197,7 +197,7 @@ Public Class LegalsValidator
         c.Sec = sSection
         c.SubdivisionID = iSubdivisionID
         c.SurveyName = sSurveyName
-        c.Twp = sTowhship
+        c.Twp = sTownship
         c.Legal = sLegal
         d = c
         Return d

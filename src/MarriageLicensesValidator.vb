@@ -52,8 +52,8 @@ Public Class MarriageLicensesValidator
     Private iMailToState As Integer = 0
     Private sMailToZip As String = String.Empty
     Private sCeremonyPerformedBy As String = String.Empty
-    Private iMarrigeType As Integer = 0
-    Private sMarrigeType As String = String.Empty
+    Private iMarriageType As Integer = 0
+    Private sMarriageType As String = String.Empty
     Private iFiveDayWaiver As Integer = 0
 #End Region
 
@@ -83,7 +83,7 @@ Public Class MarriageLicensesValidator
         End If
     End Sub
 
-    Public Sub setMarrigeDate(ByVal inputMarriageDate As String, _
+    Public Sub setMarriageDate(ByVal inputMarriageDate As String, _
                               ByVal sDateFormat As String, _
                               ByVal defaultDate As String, _
                              ByVal logMessage As Boolean, _
@@ -402,7 +402,7 @@ Public Class MarriageLicensesValidator
                              ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                             ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
         If Not String.IsNullOrEmpty(Type) Then
-            sMarrigeType = ValidatorUtilities.checkStringForLengthError(Type, _
+            sMarriageType = ValidatorUtilities.checkStringForLengthError(Type, _
                         "MarrType", 50, logMessage, logs, logTemplate)
         End If
     End Sub

@@ -417,15 +417,15 @@ SkipPage:
 
             ' For example, a recdate of 100 gives the start date plus 100 days, with the time of
             ' day from rectime added after that.
-            Dim dtRecDate As Date = dtSytemStartDate.AddDays(recdate)
+            Dim dtRecDate As Date = dtSystemStartDate.AddDays(recdate)
             dtRecDate = dtRecDate.AddSeconds(rectime)
             docValidator.setRecordingDateTime(dtRecDate, DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, currentLog)
-            ' The document date uses the same day count from dtSytemStartDate; 0, negative, null
+            ' The document date uses the same day count from dtSystemStartDate; 0, negative, null
             ' or empty values leave the date unset.
             If Not IsDBNull(dr("A17")) AndAlso Not String.IsNullOrEmpty(dr("A17")) Then
                 Dim intDocDate As Integer = GetDataField(dr, "A17")
                 If (intDocDate > 0) Then
-                    Dim dtDocDate As Date = dtSytemStartDate.AddDays(intDocDate)
+                    Dim dtDocDate As Date = dtSystemStartDate.AddDays(intDocDate)
                     docValidator.setDocumentDate(dtDocDate, DATE_FORMAT, True, logs, currentLog)
                 End If
             End If

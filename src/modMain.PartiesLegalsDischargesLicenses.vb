@@ -663,7 +663,7 @@ Partial Module modMain
         ' Application, marriage and issue dates pass Nothing as their default. Only the returned
         ' date falls back to DEFAULT_DATE.
         marriageLicenseValidator.setApplicationDate(GetDataField(dr, marriageAppDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
-        marriageLicenseValidator.setMarrigeDate(GetDataField(dr, marriageDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
+        marriageLicenseValidator.setMarriageDate(GetDataField(dr, marriageDateField), DATE_FORMAT, Nothing, True, logs, logTemplate)
         marriageLicenseValidator.setCeremonyPerformedBy(GetDataField(dr, marriagePerformedByField), True, logs, logTemplate)
         marriageLicenseValidator.setCeremonyType(GetDataField(dr, marriageCeremonyTypeField), True, logs, logTemplate)
         marriageLicenseValidator.setCeremonyCounty(GetDataField(dr, marriageCeremonyCountyField), True, logs, logTemplate)

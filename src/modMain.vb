@@ -409,14 +409,14 @@ Partial Module modMain
     ''' DateValue parses "12/28/1800" with the current culture, so this only succeeds where the
     ''' month comes first. The initializer runs when the module is first initialized.
     ''' </summary>
-    Private dtSytemStartDate As Date = DateValue("12/28/1800")
+    Private dtSystemStartDate As Date = DateValue("12/28/1800")
 
     '
     'Instruments Conversion Methods
     '		
     Public Sub ConvertInstruments(ByVal conSrc As OdbcConnection, ByVal conDest As SqlConnection)
 
-        ' Reads each distinct instrument name and code pair and hands it to PrecessInstruments one
+        ' Reads each distinct instrument name and code pair and hands it to ProcessInstruments one
         ' row at a time. conSrc must already be open: ExecuteReader throws on a closed connection,
         ' whereas Fill opens and closes a closed one on its own.
         Dim cmdSrc As New OdbcCommand
@@ -441,12 +441,12 @@ Partial Module modMain
         ' query a second time, so the rows actually processed come from that second run.
         adpSrc.Fill(tblSrc)
 
-        ' PrecessInstruments gets the live reader and must only read the current row. Calling Read
+        ' ProcessInstruments gets the live reader and must only read the current row. Calling Read
         ' or Close on it there would skip rows or end this loop early.
         rdrSrc = cmdSrc.ExecuteReader
         While rdrSrc.Read
 
-            PrecessInstruments(rdrSrc, conDest)
+            ProcessInstruments(rdrSrc, conDest)
         End While
         ' The reader is closed before returning so the caller can run further commands on conSrc.
         ' A connection with an open reader can't run another command.
@@ -463,7 +463,7 @@ Partial Module modMain
     ''' raised while validating it. A new logs list per row means entries never carry over to the
     ''' next instrument.
     ''' </summary>
-    Private Sub PrecessInstruments(ByVal dr As OdbcDataReader, ByVal conDest As SqlConnection)
+    Private Sub ProcessInstruments(ByVal dr As OdbcDataReader, ByVal conDest As SqlConnection)
         Dim currInstrument As Instrument
         Dim iv As New InstrumentsValidator
         Dim code As String

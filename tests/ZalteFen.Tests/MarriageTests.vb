@@ -77,11 +77,11 @@ Public Class MarriageTests
         Dim template As New ConversionLog With {.DocNumber = "1001", .ConversionSection = "Marriage"}
         Dim v As New MarriageLicensesValidator
         v.setApplicationDate("", DATE_FORMAT, Nothing, True, logs, template)
-        v.setMarrigeDate("2/30/2020", DATE_FORMAT, Nothing, True, logs, template)
+        v.setMarriageDate("2/30/2020", DATE_FORMAT, Nothing, True, logs, template)
         Assert.Null(v.Validate().ApplicationDate)
         Assert.Null(v.Validate().MarriageDate)
         Assert.Equal("Invalid Date", logs.Single().Comment)
-        v.setMarrigeDate("2/30/2020", DATE_FORMAT, DEFAULT_DATE, True, logs, template)
+        v.setMarriageDate("2/30/2020", DATE_FORMAT, DEFAULT_DATE, True, logs, template)
         Assert.Equal(New Date(1800, 1, 1), v.Validate().MarriageDate.Value)
     End Sub
 

@@ -26,7 +26,6 @@ Public Class BookVaultValidator
     Public Function Validate() As ConversionStorage.Domain.BookVaultListing
         ' Active is always set to True here, so a listing built this way starts active. Restricted
         ' defaults to False.
-        Dim listing As ConversionStorage.Domain.BookVaultListing = New Domain.BookVaultListing() With {.Name = sName, .ParentID = iParentId, .Restricted = bRestricted, .Active = True}
-        Return listing
+        Return New Domain.BookVaultListing() With {.Name = sName, .ParentID = iParentId, .Restricted = bRestricted, .Active = True}
     End Function
 End Class

@@ -438,8 +438,7 @@ Public Class DocumentsValidator
         iInst = GlobalMethods.GetInstID(con, InstrumentName)
         If iInst = 0 Then
             If logMessage And Not logs Is Nothing And Not logTemplate Is Nothing Then
-                Dim valueName As String = "InstName"
-                ConversionLogWriter.logErrorMessages(valueName, GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " "), "Unknown Instrument", "The given instrument name could not be found in the instrument table", InstrumentName, "Unknown (ID: 0)", logs, logTemplate)
+                ConversionLogWriter.logErrorMessages("InstName", GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " "), "Unknown Instrument", "The given instrument name could not be found in the instrument table", InstrumentName, "Unknown (ID: 0)", logs, logTemplate)
             Else
                 Throw New ArgumentException("Unknown Instrument: The given instrument name could not be found in the instrument table.", "Instrument")
             End If
@@ -454,8 +453,7 @@ Public Class DocumentsValidator
         iInst = GlobalMethods.GetInstIDByCode(con, InstrumentCode)
         If iInst = 0 Then
             If logMessage And Not logs Is Nothing And Not logTemplate Is Nothing Then
-                Dim valueName As String = "InstCode"
-                ConversionLogWriter.logErrorMessages(valueName, GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " "), "Unknown Instrument", "The given instrument code could not be found in the instrument table", InstrumentCode, "Unknown (ID: 0)", logs, logTemplate)
+                ConversionLogWriter.logErrorMessages("InstCode", GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " "), "Unknown Instrument", "The given instrument code could not be found in the instrument table", InstrumentCode, "Unknown (ID: 0)", logs, logTemplate)
             Else
                 Throw New ArgumentException("Unknown Instrument: The given instrument code could not be found in the instrument table.", "Instrument")
             End If

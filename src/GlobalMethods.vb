@@ -1177,8 +1177,7 @@ Public Module GlobalMethods
         Dim result As Date? = defaultDate
         If String.IsNullOrWhiteSpace(sourceText) Then Return result
         Try
-            Dim tempTime As Date = TimeValue(sourceText)
-            If tempTime.ToLongTimeString = "12:00:00 AM" Then
+            If TimeValue(sourceText).ToLongTimeString = "12:00:00 AM" Then
                 format = "M/d/yyyy"
             End If
 
@@ -2754,12 +2753,10 @@ go:
 
         ' Zeros are kept: "19990307" becomes "03/07/1999". Text shorter than eight characters
         ' throws.
-        Dim y As String = d.Substring(0, 4) & ""
-        Dim m As String = d.Substring(4, 2) & ""
-        Dim t As String = d.Substring(6, 2) & ""
-        Dim result As String = String.Empty
-        result = m & "/" & t & "/" & y
-        Return result
+        Dim y As String = d.Substring(0, 4)
+        Dim m As String = d.Substring(4, 2)
+        Dim t As String = d.Substring(6, 2)
+        Return m & "/" & t & "/" & y
     End Function
 
     Public Function GetBool(ByVal value As String) As Boolean

@@ -179,7 +179,6 @@ Public Class LegalsValidator
         If iDocID = 0 Then
             Throw New ArgumentException("DocID needs to be set!")
         End If
-        Dim d As New Legal
         Dim c As Legal = New Legal
         c.DocID = iDocID
         c.AbstractNumber = iAbstractNumber
@@ -199,8 +198,7 @@ Public Class LegalsValidator
         c.SurveyName = sSurveyName
         c.Twp = sTownship
         c.Legal = sLegal
-        d = c
-        Return d
+        Return c
     End Function
 
 End Class

@@ -370,10 +370,8 @@ Public Class MarriageLicensesValidator
                               ByRef logs As List(Of ConversionStorage.Domain.ConversionLog), _
                             ByVal logTemplate As ConversionStorage.Domain.ConversionLog)
         If Not String.IsNullOrEmpty(sState) Then
-            ' The looked-up ID is stored through a local. Nothing or empty input leaves the
-            ' previous ID.
-            Dim stateID As Integer = GlobalMethods.GetStateID(con, Cleaner.cleanText(sState, logs, logTemplate))
-            iMailToState = stateID
+            ' Nothing or empty input leaves the previous ID.
+            iMailToState = GlobalMethods.GetStateID(con, Cleaner.cleanText(sState, logs, logTemplate))
         End If
     End Sub
 
@@ -426,7 +424,6 @@ Public Class MarriageLicensesValidator
     ''' False, or Nothing for dates.
     ''' </summary>
     Public Function Validate() As ConversionStorage.Domain.MarriageLicense
-        Dim d As ConversionStorage.Domain.MarriageLicense
         Dim marr As New ConversionStorage.Domain.MarriageLicense
         marr.LicenseNumber = sLicenseNumber
         marr.DocID = iDocID
@@ -456,8 +453,7 @@ Public Class MarriageLicensesValidator
         marr.RecordedDate = dtRecordedDate
         marr.RecordedBy = iRecordedBy
         marr.RecordeByTitle = sRecordedByTitle
-        d = marr
-        Return d
+        Return marr
     End Function
 
 End Class

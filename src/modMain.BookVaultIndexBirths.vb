@@ -228,7 +228,6 @@ Partial Module modMain
             imagesValidator.setFileName(strFileName)
             imagesValidator.setRelativePath(strPath)
             imagesValidator.setPageNumber(pageNum)
-            bookImageListings = New BookVaultImage
             bookImageListings = imagesValidator.Validate()
 
             BookVaultImages.StoreBookVaultImages(bookImageListings)
@@ -429,7 +428,6 @@ Partial Module modMain
             imagesValidator.setFileName(strFileName)
             imagesValidator.setRelativePath(strPath)
             imagesValidator.setPageNumber(pageNum)
-            indexListings = New HistoricalIndexImage
             indexListings = imagesValidator.Validate()
 
             HistoricalIndexImages.StoreHistoricalIndexImage(indexListings)

@@ -58,10 +58,7 @@ Partial Module modMain
             If Not IsDBNull(dr.Item(ColumnConstantsMarriage.brideDateEndedField)) Then
                 mp.setDateEnded(getDataFieldAsDateTime(dr, ColumnConstantsMarriage.brideDateEndedField))
             End If
-            Dim marParty As New ConversionStorage.Domain.MarriageParty
-            ' Validate supplies the stored object; the instance created on the line above is
-            ' replaced.
-            marParty = mp.Validate()
+            Dim marParty As ConversionStorage.Domain.MarriageParty = mp.Validate()
             marParties.Add(marParty)
 
             ConversionStorage.DataController.MarriageParty.StoreMarriageParties(marParties)
@@ -77,8 +74,7 @@ Partial Module modMain
             mpp.setType(MarriagePartyParentsValidator.Type.Father)
             mpp.setFullName(GetDataField(dr, marriagePartyFatherFullNameField), True, logs, logTemplate)
             mpp.setPOB(GetDataField(dr, marriagePartyFatherPOBField), conDest, logs, logTemplate)
-            Dim marPartyParent As New ConversionStorage.Domain.MarriagePartyParent
-            marPartyParent = mpp.Validate()
+            Dim marPartyParent As ConversionStorage.Domain.MarriagePartyParent = mpp.Validate()
             marPartyParents.Add(marPartyParent)
 
             '' immediately insert mother
@@ -87,8 +83,7 @@ Partial Module modMain
             mpm.setType(MarriagePartyParentsValidator.Type.Mother)
             mpm.setFullName(GetDataField(dr, marriagePartyMotherFullNameField), True, logs, logTemplate)
             mpm.setPOB(GetDataField(dr, marriagePartyMotherPOBField), conDest, logs, logTemplate)
-            Dim marPartyParent2 As New ConversionStorage.Domain.MarriagePartyParent
-            marPartyParent2 = mpm.Validate()
+            Dim marPartyParent2 As ConversionStorage.Domain.MarriagePartyParent = mpm.Validate()
             marPartyParents.Add(marPartyParent2)
 
             ' Both parents were just added, so this store always runs for a bride.
@@ -158,8 +153,7 @@ Partial Module modMain
             If Not IsDBNull(dr(marriageParty2DateEndedField)) Then
                 mp.setDateEnded(GetDataField(dr, marriageParty2DateEndedField))
             End If
-            Dim marParty As New ConversionStorage.Domain.MarriageParty
-            marParty = mp.Validate()
+            Dim marParty As ConversionStorage.Domain.MarriageParty = mp.Validate()
             marParties.Add(marParty)
 
             ConversionStorage.DataController.MarriageParty.StoreMarriageParties(marParties)
@@ -170,8 +164,7 @@ Partial Module modMain
             mpp.setType(MarriagePartyParentsValidator.Type.Father)
             mpp.setFullName(GetDataField(dr, marriageParty2FatherFullNameField), True, logs, logTemplate)
             mpp.setPOB(GetDataField(dr, marriageParty2FatherPOBField), conDest, logs, logTemplate)
-            Dim marPartyParent As New ConversionStorage.Domain.MarriagePartyParent
-            marPartyParent = mpp.Validate()
+            Dim marPartyParent As ConversionStorage.Domain.MarriagePartyParent = mpp.Validate()
             marPartyParents.Add(marPartyParent)
 
             '' immediately insert mother
@@ -180,8 +173,7 @@ Partial Module modMain
             mpm.setType(MarriagePartyParentsValidator.Type.Mother)
             mpm.setFullName(GetDataField(dr, marriageParty2MotherFullNameField), True, logs, logTemplate)
             mpm.setPOB(GetDataField(dr, marriageParty2MotherPOBField), conDest, logs, logTemplate)
-            Dim marPartyParent2 As New ConversionStorage.Domain.MarriagePartyParent
-            marPartyParent2 = mpm.Validate()
+            Dim marPartyParent2 As ConversionStorage.Domain.MarriagePartyParent = mpm.Validate()
             marPartyParents.Add(marPartyParent2)
 
             ' Both parents were just added, so this store always runs for a groom.
@@ -226,8 +218,7 @@ Partial Module modMain
             mw.setState(GetDataField(dr, marriageWitness1StateField), conDest, True, logs, logTemplate)
             mw.setZip(GetDataField(dr, marriageWitness1ZipField), True, logs, logTemplate)
 
-            Dim marWitness As New ConversionStorage.Domain.MarriageWitness
-            marWitness = mw.Validate()
+            Dim marWitness As ConversionStorage.Domain.MarriageWitness = mw.Validate()
 
             ' Validate can return Nothing; such a witness is dropped without stopping the others.
             If Not IsNothing(marWitness) Then
@@ -245,7 +236,6 @@ Partial Module modMain
             mw.setState(GetDataField(dr, marriageWitness2StateField), conDest, True, logs, logTemplate)
             mw.setZip(GetDataField(dr, marriageWitness2ZipField), True, logs, logTemplate)
 
-            marWitness = New ConversionStorage.Domain.MarriageWitness
             marWitness = mw.Validate()
 
             If Not IsNothing(marWitness) Then
@@ -263,7 +253,6 @@ Partial Module modMain
             mw.setZip(GetDataField(dr, marriageOfficientZipField), True, logs, logTemplate)
             mw.setTitle(GetDataField(dr, marriageOfficientTitleField), True, logs, logTemplate)
 
-            marWitness = New ConversionStorage.Domain.MarriageWitness
             marWitness = mw.Validate()
 
             If Not IsNothing(marWitness) Then

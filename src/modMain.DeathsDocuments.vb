@@ -235,8 +235,7 @@ Partial Module modMain
                     imageValidator.setPageNumber(i)
                     imageValidator.setFileName(pageNoFinal)
                     imageValidator.setRelativePath(relativeImageDest)
-                    Dim pageImage = New Image()
-                    pageImage = imageValidator.Validate()
+                    Dim pageImage = imageValidator.Validate()
                     If File.Exists(sSource & pageNoFinal) Then
                         ' Split page files are always moved, whatever copy or move mode the form
                         ' has selected.
@@ -256,8 +255,7 @@ Partial Module modMain
                 imageValidator.setPageNumber(docPages)
                 imageValidator.setFileName(pageNoFinal)
                 imageValidator.setRelativePath(relativeImageDest)
-                Dim pageImage = New Image()
-                pageImage = imageValidator.Validate()
+                Dim pageImage = imageValidator.Validate()
                 SetAndMoveImages(pageImage, sSource & sf, imageDest & relativeImageDest, con, copyOrMove)
 
 

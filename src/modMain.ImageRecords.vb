@@ -291,8 +291,7 @@ Partial Module modMain
             imageValidator.setFileName(imageFileName)
             imageValidator.setPageNumber(page)
             imageValidator.setRelativePath(yrPath)
-            Dim img As New ConversionStorage.Domain.Image
-            img = imageValidator.Validate
+            Dim img As ConversionStorage.Domain.Image = imageValidator.Validate
 
             mstrBookFolder = String.Empty
 
@@ -386,8 +385,7 @@ Partial Module modMain
                 imageValidator.setFileName(mstrImageFileName)
                 imageValidator.setPageNumber(a)
                 imageValidator.setRelativePath(yrPath)
-                Dim img As New ConversionStorage.Domain.Image
-                img = imageValidator.Validate
+                Dim img As ConversionStorage.Domain.Image = imageValidator.Validate
 
                 Dim mstrBookFolder As String = String.Empty
 

@@ -120,8 +120,7 @@ Partial Module modMain
 
             ConversionStorage.DataController.MarriageParty.StoreMarriageParties(New List(Of ConversionStorage.Domain.MarriageParty) From {mar})
             ' The new ID is read back from the destination rather than returned by the store call.
-            Dim newID = GetNewRecordID(conDest, "MarrageParties")
-            Return newID
+            Return GetNewRecordID(conDest, "MarrageParties")
         Catch ex As Exception
             ' This replaces the field-level log object. DocID and DocNumber are never assigned in
             ' this method, so they are logged as 0 and empty.

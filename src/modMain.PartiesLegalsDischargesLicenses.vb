@@ -123,8 +123,7 @@ Partial Module modMain
 
             party.setDocID(iDocId)
 
-            Dim toInsert As New Domain.Party
-            toInsert = party.Validate()
+            Dim toInsert As Domain.Party = party.Validate()
 
             'update user
             UpdateStatus("Converting parties for doc " & sDocNumber, currentCount, totalCount, False)
@@ -610,9 +609,7 @@ Partial Module modMain
 
             marriageLicenseValidatorMain = ProcessMainMarriageValidator(marriageLicenseValidator, dr, iDocID, conDest, logtmpl, logs)
 
-            Dim marriageLicense As New Domain.MarriageLicense
-
-            marriageLicense = marriageLicenseValidatorMain.Validate
+            Dim marriageLicense As Domain.MarriageLicense = marriageLicenseValidatorMain.Validate
 
             DataController.MarriageLicense.StoreLicenses(marriageLicense)
 

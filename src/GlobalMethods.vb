@@ -1306,7 +1306,7 @@ Public Module GlobalMethods
                 ' Only text whose leading number is greater than zero is parsed. Empty text, "0",
                 ' negative amounts and text such as "$12.50" (Val gives 0) all return
                 ' defaultDecimal without logging. "12.50" returns 12.5.
-                If Val(sourceText & "") > 0 Then
+                If Val(sourceText) > 0 Then
 
                     result = Decimal.Parse(sourceText)
 
@@ -1564,7 +1564,7 @@ Public Module GlobalMethods
 
     Public Function UpdateExistingDocInstrumentFields(ByVal oldDI As DocumentInstrument, ByVal newDI As DocumentInstrument) As DocumentInstrument
 
-        ' All five listed fields, including the document and instrument ids, take newDI's values.
+        ' All six listed fields, including the document and instrument ids, take newDI's values.
         Dim di As DocumentInstrument = oldDI
         With di
             .DocumentId = newDI.DocumentId

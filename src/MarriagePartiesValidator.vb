@@ -294,7 +294,7 @@ Public Class MarriagePartiesValidator
             newLog.Comment = "No value for isFirstMarriage"
             ' logTemplate must not be Nothing when b is False, or this line throws a
             ' NullReferenceException.
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             ' The enum name is turned into log text by replacing underscores with spaces, giving
             ' "Invalid Entry".
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
@@ -313,7 +313,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for OtherNotMarried"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -328,7 +328,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for VoluntaryContribution"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -343,7 +343,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for EitherMarried"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -358,7 +358,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for RelatedToApplicant"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -373,7 +373,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for DelinquentSupport"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -388,7 +388,7 @@ Public Class MarriagePartiesValidator
             newLog.Exception = String.Empty
             newLog.InnerException = String.Empty
             newLog.Comment = "No value for DivorcedLast30"
-            newLog.ConversionSection = logTemplate.ConversionSection.ToString
+            newLog.ConversionSection = logTemplate.ConversionSection
             newLog.Type = GlobalMethods.EventType.Invalid_Entry.ToString.Replace("_", " ")
             logs.Add(newLog)
         End If
@@ -410,7 +410,7 @@ Public Class MarriagePartiesValidator
     End Sub
 
     Public Sub setTelephoneNumber(ByVal phone As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        ' At 20 characters this is the tightest limit after Suffix, so a phone number that carries
+        ' At 20 characters this is one of the tightest limits here, so a phone number that carries
         ' formatting or an extension may fail the check.
         If Not String.IsNullOrEmpty(phone) Then Me.telephone = ValidatorUtilities.checkStringForLengthError(phone, "Telephone Number", 20, logMessage, logs, logTemplate)
     End Sub

@@ -625,8 +625,8 @@ Partial Module modMain
             currentDoc = docValidator.Validate(logs)
             GlobalMethods.UpdateStatus("Converting Birth Cerificates " & currentDoc.DocNumber, currentCount, totalCount, False)
 
-            ' The key record, instrument and event log are written only when the insert affects at
-            ' least one row. Otherwise docID stays 0, and the logs, birth record and images below
+            ' The key record, instrument and event log are written only when the insert returns a
+            ' document ID. Otherwise docID stays 0, and the logs, birth record and images below
             ' are stored against 0.
             If InsertDocRecord(conDest, currentDoc) > 0 Then
                 ' The new document ID must be read before the key record and instrument are built,

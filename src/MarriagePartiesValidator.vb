@@ -171,26 +171,26 @@ Public Class MarriagePartiesValidator
         If dDateEnded <> Nothing Then Me.DateEnded = dDateEnded
     End Sub
 
-    Public Sub setDateEnded(ByVal dDateEnded As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+    Public Sub setDateEnded(ByVal sDateEnded As String, ByVal sDateFormat As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         ' Routing through the DateTime overload means a MinValue parse result cannot overwrite an
         ' earlier DateEnded.
-        Me.setDateEnded(GlobalMethods.ParseDateTime(dDateEnded, sDateFormat, "DateEnded", logMessage, Nothing, logs, logTemplate))
+        Me.setDateEnded(GlobalMethods.ParseDateTime(sDateEnded, sDateFormat, "DateEnded", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setEducation(ByVal iEducation As Integer)
         If iEducation <> Nothing Then Me.Education = iEducation
     End Sub
 
-    Public Sub setEducation(ByVal iEducation As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setEducation(GlobalMethods.ParseInteger(iEducation, "Education", logMessage, Nothing, logs, logTemplate))
+    Public Sub setEducation(ByVal sEducation As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+        Me.setEducation(GlobalMethods.ParseInteger(sEducation, "Education", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setCollege(ByVal iCollege As Integer)
         If iCollege <> Nothing Then Me.College = iCollege
     End Sub
 
-    Public Sub setCollege(ByVal iCollege As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        Me.setCollege(GlobalMethods.ParseInteger(iCollege, "College", logMessage, Nothing, logs, logTemplate))
+    Public Sub setCollege(ByVal sCollege As String, ByVal logMessage As Boolean, ByRef logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+        Me.setCollege(GlobalMethods.ParseInteger(sCollege, "College", logMessage, Nothing, logs, logTemplate))
     End Sub
 
     Public Sub setEndReasonID(ByVal iEndReasonID As Integer)
